@@ -8,13 +8,14 @@ Partial Public MustInherit Class AdvProcess
 
     ''' <summary>
     ''' StartupInfo and ProcessInformation are raw pointers, so the caller allocates both blocks. A
-    ''' nonzero result means success.
+    ''' nonzero result means success. Its strings, like LookupAccountSid's SystemName, may be
+    ''' Nothing, so they go as plain LPStr pointers that nothing copies back.
     ''' </summary>
     Declare Function CreateProcess Lib "kernel32.dll" Alias "CreateProcessA" ( _
-    ByVal ApplicationName As String, ByVal CommandLine As String, _
+    <MarshalAs(UnmanagedType.LPStr)> ByVal ApplicationName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal CommandLine As String, _
     ByVal ProcessAttributes As IntPtr, ByVal ThreadAttributes As IntPtr, _
     ByVal InheritHandles As Boolean, ByVal CreationFlags As UInt32, _
-    ByVal Environment As IntPtr, ByVal CurrentDirectory As String, _
+    ByVal Environment As IntPtr, <MarshalAs(UnmanagedType.LPStr)> ByVal CurrentDirectory As String, _
     ByVal StartupInfo As IntPtr, ByVal ProcessInformation As IntPtr) As Integer
 
     Declare Function GetProcessHandleCount Lib "kernel32.dll" ( _
@@ -93,7 +94,7 @@ Partial Public MustInherit Class AdvProcess
     ''' <summary>
     ''' Both lengths are character counts: capacity going in, size used coming out.
     ''' </summary>
-    Declare Function LookupAccountSid Lib "advapi32.dll" (ByVal SystemName As String, ByVal Sid As IntPtr, ByVal AccountName As Text.StringBuilder, ByRef AccountNameLength As UInt32, ByVal DomainName As Text.StringBuilder, ByRef DomainNameLength As UInt32, ByRef use As Integer) As Integer
+    Declare Function LookupAccountSid Lib "advapi32.dll" (<MarshalAs(UnmanagedType.LPStr)> ByVal SystemName As String, ByVal Sid As IntPtr, ByVal AccountName As Text.StringBuilder, ByRef AccountNameLength As UInt32, ByVal DomainName As Text.StringBuilder, ByRef DomainNameLength As UInt32, ByRef use As Integer) As Integer
 
     Declare Function GetGuiResources Lib "user32.dll" (ByVal Process As IntPtr, ByVal Flags As ObjectFlags) As Integer
 

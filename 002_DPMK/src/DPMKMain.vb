@@ -157,14 +157,14 @@ Public Class DPMKMain
         Dim info As AdvProcess.AdvProcess.AdvProcessInfo = AdvProcess.AdvProcess.GetProcess(lstProcess.FocusedItem.SubItems(1).Text)
         ' The state is queried again at click time rather than taken from the menu caption, so the
         ' action matches the process as it is now.
-        If info.IsDebugged = AdvProcess.AdvProcess.DebuggedState.Suspended Then
+        If info.IsDebugged = AdvProcess.AdvProcess.DebuggedState.Debugged Then
             If info.Resume Then
                 LastActionMessage("'" & lstProcess.FocusedItem.Text & "' (" & lstProcess.FocusedItem.SubItems(1).Text & ") - Process resumed successfully.")
             Else
                 LastActionMessage("'" & lstProcess.FocusedItem.Text & "' (" & lstProcess.FocusedItem.SubItems(1).Text & ") - Unable to resume selected process. (Error Code: " & Err.LastDllError & ")")
 
             End If
-        ElseIf info.IsDebugged = AdvProcess.AdvProcess.DebuggedState.NotSuspended Then
+        ElseIf info.IsDebugged = AdvProcess.AdvProcess.DebuggedState.NotDebugged Then
             If info.Suspend Then
                 LastActionMessage("'" & lstProcess.FocusedItem.Text & "' (" & lstProcess.FocusedItem.SubItems(1).Text & ") - Process suspended successfully.")
             Else
@@ -172,8 +172,8 @@ Public Class DPMKMain
 
             End If
         Else
-            ' Reached for AlreadyDebugged and any other state; the Opening handler already
-            ' disables the item for AlreadyDebugged.
+            ' Reached for Unknown and any other state; the Opening handler already
+            ' disables the item for Unknown.
             LastActionMessage("Invalid Operation")
         End If
     End Sub
@@ -230,11 +230,11 @@ Public Class DPMKMain
         setCheckStateAllSubItems(mnuChangePriority, False)
 
         Select Case info.IsDebugged
-            Case AdvProcess.AdvProcess.DebuggedState.Suspended
+            Case AdvProcess.AdvProcess.DebuggedState.Debugged
                 mnuDebugProcess.Text = "Resume (&R)"
-            Case AdvProcess.AdvProcess.DebuggedState.NotSuspended
+            Case AdvProcess.AdvProcess.DebuggedState.NotDebugged
                 mnuDebugProcess.Text = "Suspend (&S)"
-            Case AdvProcess.AdvProcess.DebuggedState.AlreadyDebugged
+            Case AdvProcess.AdvProcess.DebuggedState.Unknown
                 mnuDebugProcess.Enabled = False
                 mnuDebugProcess.Text = "Suspend (&S)"
         End Select
