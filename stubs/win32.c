@@ -723,10 +723,13 @@ int ReadProcessMemory(void *h, const void *address, void *buf, uint32_t size, in
 
 static int *traced, ntraced;
 
+/* Waits for the tracee to stop. Mono's SIGCHLD handler may take the wait status first, so the
+   stop is read from /proc as well. */
 static int wait_stop(int pid) {
-  int status;
+  ProcStat st;
   for (int i = 0; i < 500; i++) {
-    if (waitpid(pid, &status, WNOHANG | __WALL) == pid) return WIFSTOPPED(status);
+    waitpid(pid, NULL, WNOHANG | __WALL);
+    if (read_stat(pid, &st, NULL, NULL) && (st.state == 't' || st.state == 'T')) return 1;
     usleep(10000);
   }
   return 0;

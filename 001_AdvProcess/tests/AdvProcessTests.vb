@@ -79,7 +79,7 @@ Public Class AdvProcessTests
 
   <Fact>
   Public Sub GetChildProcessesGivesTheDirectChildrenAndMotherProcessTheParent()
-    WithChild("/bin/sh", "-c ""exec >/dev/null; sleep 60 & sleep 60 & wait""", Sub(p)
+    WithChild("/bin/sh", "-c ""exec >/dev/null; sleep 60 & sleep 60 & while :; do wait; done""", Sub(p)
                                                                                SpinWait.SpinUntil(Function() GetChildProcesses(p.Id).Length = 2, 5000)
                                                                                Dim children As AdvProcessInfo() = GetChildProcesses(p.Id)
                                                                                Assert.Equal(2, children.Length)
@@ -104,7 +104,7 @@ Public Class AdvProcessTests
 
   <Fact>
   Public Sub TerminateTreeEndsTheProcessAndItsChildrenAndCountsFailures()
-    WithChild("/bin/sh", "-c ""exec >/dev/null; sleep 60 & sleep 60 & wait""", Sub(p)
+    WithChild("/bin/sh", "-c ""exec >/dev/null; sleep 60 & sleep 60 & while :; do wait; done""", Sub(p)
                                                                                SpinWait.SpinUntil(Function() GetChildProcesses(p.Id).Length = 2, 5000)
                                                                                Dim children As AdvProcessInfo() = GetChildProcesses(p.Id)
                                                                                Assert.Equal(0, TerminateTree(p.Id))
@@ -167,6 +167,7 @@ Public Class AdvProcessTests
     options.CommandLine = "true"
     Assert.Null(Start(options))
     Marshal.FreeHGlobal(startup)
+    Directory.Delete(dir, True)
   End Sub
 
   <Fact>

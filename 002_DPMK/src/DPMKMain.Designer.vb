@@ -198,6 +198,7 @@ Partial Class DPMKMain
         '
         'mnuMain
         '
+        Me.About.ShortcutKeys = System.Windows.Forms.Keys.F2
         Me.mnuMain.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.FileMenu, Me.About})
         Me.mnuMain.Location = New System.Drawing.Point(0, 0)
         Me.mnuMain.Name = "mnuMain"
@@ -222,7 +223,6 @@ Partial Class DPMKMain
         'About
         '
         Me.About.Name = "About"
-        Me.About.ShortcutKeys = System.Windows.Forms.Keys.F2
         Me.About.Size = New System.Drawing.Size(98, 20)
         Me.About.Text = "About (&A / F2)"
         '
