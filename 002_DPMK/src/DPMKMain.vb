@@ -36,6 +36,8 @@ Public Class DPMKMain
 
 
         For Each info In AdvProcess.AdvProcess.GetProcesses()
+            ' A process that ended after the snapshot comes back with no details and is left out.
+            If info.Name Is Nothing Then Continue For
             nm = ListView.Items.Add(info.Name)
             ' description is reused as scratch text. The description column falls back to the
             ' image name, and the path and command-line columns fall back to "N/A".
