@@ -25,8 +25,11 @@ Public Class AdvProcessTests
       Assert.True(SpinWait.SpinUntil(Function() File.ReadAllText("/proc/" & p.Id & "/cmdline").StartsWith(Path), 5000))
       Test(p)
     Finally
-      TerminateTree(p.Id)
-      p.WaitForExit(5000)
+      Try
+        TerminateTree(p.Id)
+      Finally
+        If Not p.HasExited Then p.Kill()
+      End Try
     End Try
   End Sub
 
@@ -116,7 +119,7 @@ Public Class AdvProcessTests
 
   <Fact>
   Public Sub SuspendHaltsTheProcessUntilResume()
-    WithChild("/bin/sh", "-c ""while :; do :; done""", Sub(p)
+    WithChild("/bin/sleep", "60", Sub(p)
                                                          Dim info As AdvProcessInfo = GetProcess(p.Id)
                                                          Assert.Equal(DebuggedState.NotDebugged, info.IsDebugged)
                                                          Assert.False([Resume](p.Id))
@@ -126,7 +129,7 @@ Public Class AdvProcessTests
                                                          Assert.False(info.Suspend())
                                                          Assert.True(info.Resume())
                                                          Assert.Equal(DebuggedState.NotDebugged, info.IsDebugged)
-                                                         Assert.True(SpinWait.SpinUntil(Function() State(p.Id) = "R"c, 5000))
+                                                         Assert.True(SpinWait.SpinUntil(Function() State(p.Id) = "S"c, 5000))
                                                        End Sub)
   End Sub
 

@@ -38,9 +38,12 @@ Public Class DPMKTests
             form.lstProcess.FocusedItem = row
             Test(form, p, row)
         Finally
-            TerminateTree(p.Id)
-            p.WaitForExit(5000)
-            form.Dispose()
+            Try
+                TerminateTree(p.Id)
+            Finally
+                If Not p.HasExited Then p.Kill()
+                form.Dispose()
+            End Try
         End Try
     End Sub
 
@@ -219,13 +222,13 @@ Public Class DPMKTests
 
     <Fact>
     Public Sub SuspendHaltsAndResumeRunsTheProcess()
-        WithChild("/bin/sh", "-c ""while :; do :; done""", Sub(form, p, row)
+        WithChild("/bin/sleep", "60", Sub(form, p, row)
                                                                form.mnuDebugProcess.PerformClick()
                                                                Assert.True("tT".Contains(State(p.Id)))
                                                                Assert.EndsWith("Process suspended successfully.", form.sbLastAction.Text)
                                                                form.mnuDebugProcess.PerformClick()
                                                                Assert.EndsWith("Process resumed successfully.", form.sbLastAction.Text)
-                                                               Assert.True(SpinWait.SpinUntil(Function() State(p.Id) = "R"c, 5000))
+                                                               Assert.True(SpinWait.SpinUntil(Function() State(p.Id) = "S"c, 5000))
                                                            End Sub)
     End Sub
 
