@@ -25,7 +25,6 @@
 #include <sys/sysinfo.h>
 #include <sys/utsname.h>
 #include <sys/wait.h>
-#include <time.h>
 #include <unistd.h>
 
 #define ERROR_FILE_NOT_FOUND 2
@@ -295,7 +294,7 @@ static void add_entry(ProcStat *st, void *arg) {
   pe->cntThreads = st->threads;
   pe->th32ParentProcessID = st->ppid;
   pe->pcPriClassBase = classes[class_of_nice(st->nice)].base;
-  snprintf(pe->szExeFile, sizeof pe->szExeFile, "%s", exe_path(st->pid, exe, sizeof exe) ? base_name(exe) : st->comm);
+  snprintf(pe->szExeFile, sizeof pe->szExeFile, "%.259s", exe_path(st->pid, exe, sizeof exe) ? base_name(exe) : st->comm);
 }
 
 int CreateToolhelp32Snapshot(int flags, int pid) {

@@ -120,17 +120,17 @@ Public Class AdvProcessTests
   <Fact>
   Public Sub SuspendHaltsTheProcessUntilResume()
     WithChild("/bin/sleep", "60", Sub(p)
-                                                         Dim info As AdvProcessInfo = GetProcess(p.Id)
-                                                         Assert.Equal(DebuggedState.NotDebugged, info.IsDebugged)
-                                                         Assert.False([Resume](p.Id))
-                                                         Assert.True(Suspend(p.Id))
-                                                         Assert.True("tT".Contains(State(p.Id)))
-                                                         Assert.Equal(DebuggedState.Debugged, info.IsDebugged)
-                                                         Assert.False(info.Suspend())
-                                                         Assert.True(info.Resume())
-                                                         Assert.Equal(DebuggedState.NotDebugged, info.IsDebugged)
-                                                         Assert.True(SpinWait.SpinUntil(Function() State(p.Id) = "S"c, 5000))
-                                                       End Sub)
+                                    Dim info As AdvProcessInfo = GetProcess(p.Id)
+                                    Assert.Equal(DebuggedState.NotDebugged, info.IsDebugged)
+                                    Assert.False([Resume](p.Id))
+                                    Assert.True(Suspend(p.Id))
+                                    Assert.True("tT".Contains(State(p.Id)))
+                                    Assert.Equal(DebuggedState.Debugged, info.IsDebugged)
+                                    Assert.False(info.Suspend())
+                                    Assert.True(info.Resume())
+                                    Assert.Equal(DebuggedState.NotDebugged, info.IsDebugged)
+                                    Assert.True(SpinWait.SpinUntil(Function() State(p.Id) = "S"c, 5000))
+                                  End Sub)
   End Sub
 
   <Fact>

@@ -198,6 +198,7 @@ Partial Class DPMKMain
         '
         'mnuMain
         '
+        ' F2 is set before About joins the menu, where Mono registers an item's shortcut keys.
         Me.About.ShortcutKeys = System.Windows.Forms.Keys.F2
         Me.mnuMain.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.FileMenu, Me.About})
         Me.mnuMain.Location = New System.Drawing.Point(0, 0)

@@ -223,13 +223,13 @@ Public Class DPMKTests
     <Fact>
     Public Sub SuspendHaltsAndResumeRunsTheProcess()
         WithChild("/bin/sleep", "60", Sub(form, p, row)
-                                                               form.mnuDebugProcess.PerformClick()
-                                                               Assert.True("tT".Contains(State(p.Id)))
-                                                               Assert.EndsWith("Process suspended successfully.", form.sbLastAction.Text)
-                                                               form.mnuDebugProcess.PerformClick()
-                                                               Assert.EndsWith("Process resumed successfully.", form.sbLastAction.Text)
-                                                               Assert.True(SpinWait.SpinUntil(Function() State(p.Id) = "S"c, 5000))
-                                                           End Sub)
+                                          form.mnuDebugProcess.PerformClick()
+                                          Assert.True("tT".Contains(State(p.Id)))
+                                          Assert.EndsWith("Process suspended successfully.", form.sbLastAction.Text)
+                                          form.mnuDebugProcess.PerformClick()
+                                          Assert.EndsWith("Process resumed successfully.", form.sbLastAction.Text)
+                                          Assert.True(SpinWait.SpinUntil(Function() State(p.Id) = "S"c, 5000))
+                                      End Sub)
     End Sub
 
     <Fact>
