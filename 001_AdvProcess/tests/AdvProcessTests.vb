@@ -28,7 +28,7 @@ Public Class AdvProcessTests
       Try
         TerminateTree(p.Id)
       Finally
-        If Not p.HasExited Then p.Kill()
+        If Not p.WaitForExit(5000) Then p.Kill()
       End Try
     End Try
   End Sub

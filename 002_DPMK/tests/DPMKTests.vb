@@ -29,9 +29,10 @@ Public Class DPMKTests
     ''' </summary>
     Private Shared Sub WithChild(ByVal Path As String, ByVal Args As String, ByVal Test As Action(Of DPMKMain, Process, ListViewItem))
         Dim p As Process = Process.Start(Path, Args)
-        Dim form As New DPMKMain
+        Dim form As DPMKMain = Nothing
         Try
             Assert.True(SpinWait.SpinUntil(Function() File.ReadAllText("/proc/" & p.Id & "/cmdline").StartsWith(Path), 5000))
+            form = New DPMKMain
             form.Show()
             Application.DoEvents()
             Dim row As ListViewItem = RowOf(form, p.Id)
@@ -41,8 +42,8 @@ Public Class DPMKTests
             Try
                 TerminateTree(p.Id)
             Finally
-                If Not p.HasExited Then p.Kill()
-                form.Dispose()
+                If Not p.WaitForExit(5000) Then p.Kill()
+                If form IsNot Nothing Then form.Dispose()
             End Try
         End Try
     End Sub
