@@ -369,20 +369,25 @@ int SetPriorityClass(void *h, int cls) {
   LEAVE(1);
 }
 
+/* The low 32 bits of a process's affinity; 0 when it can't be read. */
+static int affinity_mask(int pid, uint32_t *mask) {
+  cpu_set_t set;
+  *mask = 0;
+  if (sched_getaffinity(pid, sizeof set, &set) != 0) return 0;
+  for (int i = 0; i < 32; i++)
+    if (CPU_ISSET(i, &set)) *mask |= 1u << i;
+  return 1;
+}
+
 int GetProcessAffinityMask(void *h, int *process_mask, int *system_mask) {
   ENTER;
-  int err;
+  int err, cpus = get_nprocs();
+  uint32_t pm;
   Handle *p = process_handle(h, PROCESS_QUERY, &err);
   if (!p) FAIL(err);
-  cpu_set_t set;
-  if (sched_getaffinity(p->pid, sizeof set, &set) != 0) FAIL(ERROR_INVALID_PARAMETER);
-  uint32_t pm = 0, sm = 0;
-  for (int i = 0; i < 32; i++) {
-    if (CPU_ISSET(i, &set)) pm |= 1u << i;
-    if (i < get_nprocs()) sm |= 1u << i;
-  }
+  if (!affinity_mask(p->pid, &pm)) FAIL(ERROR_INVALID_PARAMETER);
   *process_mask = (int)pm;
-  *system_mask = (int)sm;
+  *system_mask = (int)(cpus >= 32 ? 0xFFFFFFFFu : (1u << cpus) - 1);
   LEAVE(1);
 }
 
@@ -688,11 +693,8 @@ int NtQueryInformationProcess(void *h, int cls, ProcessBasicInformation *info, i
   if (len < (int)sizeof *info) LEAVE((int)0xC0000004);
   ProcStat st;
   if (!read_stat(p->pid, &st, NULL, NULL) || st.state == 'Z') LEAVE((int)0xC000010A);
-  cpu_set_t set;
-  uint32_t mask = 0;
-  if (sched_getaffinity(p->pid, sizeof set, &set) == 0)
-    for (int i = 0; i < 32; i++)
-      if (CPU_ISSET(i, &set)) mask |= 1u << i;
+  uint32_t mask;
+  affinity_mask(p->pid, &mask);
   memset(info, 0, sizeof *info);
   info->ExitStatus = 259;
   info->PebBaseAddress = build_mirror(p->pid);
