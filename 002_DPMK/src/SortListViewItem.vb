@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Compares two rows by one column: text columns by their text in the given order, number
-''' columns (PID, Memory Usage shown as "5,120 KB") by the value of their digits.
+''' columns (PID, Memory Usage shown as "5,120 KB") by the value of their digits. A row that does
+''' not have the column's sub-item yet (the list sorts as each row is added) compares as empty text.
 ''' </summary>
 Public Class SortListViewItem
     Implements IComparer
@@ -21,8 +22,8 @@ Public Class SortListViewItem
     End Sub
 
     Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
-        Dim a As String = CType(x, ListViewItem).SubItems(g_Column).Text
-        Dim b As String = CType(y, ListViewItem).SubItems(g_Column).Text
+        Dim a As String = If(CType(x, ListViewItem).SubItems.Count > g_Column, CType(x, ListViewItem).SubItems(g_Column).Text, "")
+        Dim b As String = If(CType(y, ListViewItem).SubItems.Count > g_Column, CType(y, ListViewItem).SubItems(g_Column).Text, "")
         Dim result As Integer
         If g_IsNumber Then
             result = NumberOf(a).CompareTo(NumberOf(b))

@@ -213,6 +213,7 @@ Public Class DPMKTests
         WithChild("/bin/sh", "-c ""exec >/dev/null; sleep 60 & sleep 60 & while :; do wait; done""", Sub(form, p, row)
                                                                                    Assert.True(SpinWait.SpinUntil(Function() GetChildProcesses(p.Id).Length = 2, 5000))
                                                                                    Dim children As AdvProcessInfo() = GetChildProcesses(p.Id)
+                                                                                   GetType(ListView).GetMethod("OnColumnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form.lstProcess, {New ColumnClickEventArgs(1)})
                                                                                    Assert.True(Answer(Of AskBox)(Sub(box) box.btnYes.PerformClick(), AddressOf form.mnuTerminateTree.PerformClick))
                                                                                    Assert.EndsWith("Process tree terminated successfully.", form.sbLastAction.Text)
                                                                                    Assert.True(p.WaitForExit(5000))
