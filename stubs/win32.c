@@ -531,9 +531,10 @@ int LookupAccountSid(const char *system, UnixSid *sid, char *name, uint32_t *nam
   return 1;
 }
 
-/* ---- The PEB mirror: one block per pid, built from /proc ---- */
+/* ---- The PEB mirror: one PEB per pid, kept at its address, and one block that each query
+   rebuilds from /proc with what the PEB points to ---- */
 
-typedef struct { int pid; char *base; size_t size; } Mirror;
+typedef struct { int pid; char *base; size_t size; Peb *peb; } Mirror;
 static Mirror *mirrors;
 static int nmirrors;
 
@@ -576,7 +577,9 @@ static char *read_cmdline(int pid) {
   while ((n = fread(raw + len, 1, cap - len, f)) > 0)
     if ((len += n) == cap) raw = realloc(raw, cap *= 2);
   fclose(f);
-  char *out = malloc(len * 2 + 3), *o = out;
+  raw[len] = 0;
+  /* An empty argument becomes "" and a space: three bytes for its one. */
+  char *out = malloc(len * 3 + 1), *o = out;
   for (size_t i = 0; i < len; i += strlen(raw + i) + 1) {
     const char *arg = raw + i;
     int quote = strchr(arg, ' ') || !*arg;
@@ -638,12 +641,20 @@ static Peb *build_mirror(int pid) {
   char *cmdline = has_exe ? read_cmdline(pid) : NULL;
   Mapped *mods = has_exe ? read_maps(pid, exe, &nmods) : NULL;
   size_t strings = cmdline ? strlen(cmdline) * 2 + 16 : 0;
-  strings += strlen(exe) * 2 + 16;
+  strings += has_exe ? strlen(exe) * 2 + 16 : 0;
   for (int i = 0; i < nmods; i++) strings += strlen(mods[i].path) * 4 + 32;
-  size_t size = sizeof(Peb) + sizeof(PebLdrData) + sizeof(RtlUserProcessParameters) + (nmods + 1) * sizeof(LdrModule) + strings;
+  size_t size = sizeof(PebLdrData) + sizeof(RtlUserProcessParameters) + (nmods + 1) * sizeof(LdrModule) + strings;
   char *base = calloc(1, size), *cursor = base;
-  Peb *peb = (Peb *)cursor;
-  cursor += sizeof(Peb);
+  Mirror *m = find_mirror(pid);
+  if (!m) {
+    mirrors = realloc(mirrors, ++nmirrors * sizeof *mirrors);
+    m = &mirrors[nmirrors - 1];
+    *m = (Mirror){pid, NULL, 0, malloc(sizeof(Peb))};
+  }
+  free(m->base);
+  m->base = base;
+  m->size = size;
+  Peb *peb = memset(m->peb, 0, sizeof(Peb));
   peb->BeingDebugged = status_field(pid, "TracerPid") > 0;
   if (has_exe) {
     PebLdrData *ldr = (PebLdrData *)cursor;
@@ -675,12 +686,6 @@ static Peb *build_mirror(int pid) {
   }
   free(cmdline);
   free(mods);
-  Mirror *old = find_mirror(pid);
-  if (!old) {
-    mirrors = realloc(mirrors, ++nmirrors * sizeof *mirrors);
-    old = &mirrors[nmirrors - 1];
-  } else free(old->base);
-  *old = (Mirror){pid, base, size};
   return peb;
 }
 
@@ -706,6 +711,11 @@ int NtQueryInformationProcess(void *h, int cls, ProcessBasicInformation *info, i
   LEAVE(0);
 }
 
+/* Whether Size bytes from A lie in the Len bytes from Base. */
+static int within(const char *a, uint32_t size, const char *base, size_t len) {
+  return a >= base && a <= base + len && size <= (size_t)(base + len - a);
+}
+
 int ReadProcessMemory(void *h, const void *address, void *buf, uint32_t size, int *read) {
   ENTER;
   int err;
@@ -714,7 +724,7 @@ int ReadProcessMemory(void *h, const void *address, void *buf, uint32_t size, in
   if (!p) FAIL(err);
   Mirror *m = find_mirror(p->pid);
   const char *a = address;
-  if (!m || a < m->base || a > m->base + m->size || size > (size_t)(m->base + m->size - a)) FAIL(ERROR_PARTIAL_COPY);
+  if (!m || (!within(a, size, m->base, m->size) && !within(a, size, (char *)m->peb, sizeof(Peb)))) FAIL(ERROR_PARTIAL_COPY);
   memcpy(buf, a, size);
   if (read) *read = (int)size;
   LEAVE(1);
@@ -757,10 +767,10 @@ int DebugActiveProcessStop(uint32_t pid) {
   int i = 0;
   while (i < ntraced && traced[i] != (int)pid) i++;
   if (i == ntraced) FAIL(ERROR_INVALID_PARAMETER);
-  traced[i] = traced[--ntraced];
   int ok = ptrace(PTRACE_DETACH, pid, 0, 0) == 0;
   kill((int)pid, SIGCONT);
   if (!ok) FAIL(ERROR_INVALID_PARAMETER);
+  traced[i] = traced[--ntraced];
   LEAVE(1);
 }
 

@@ -206,8 +206,10 @@ Public Class AdvProcessTests
                                     Assert.True(GetProcessBasicInformation(h, pbi))
                                     Assert.Equal(CUInt(p.Id), pbi.UniqueProcessId)
                                     Assert.Equal(Me_Id, pbi.InheritedFromUniqueProcessId)
-                                    Assert.True(GetProcessPeb(pbi, peb))
+                                    ' A second query of the process leaves the PEB where pbi found it.
                                     Assert.True(GetProcessPeb(h, peb))
+                                    Assert.True(GetProcessPeb(pbi, peb))
+                                    Assert.NotEqual(IntPtr.Zero, peb.ProcessParameters)
                                     Dim upp As New RtlUserProcessParameters, text As String = Nothing
                                     Assert.True(GetProcessParametersInfo(p.Id, upp))
                                     Assert.True(GetProcessParametersInfo(h, upp))
