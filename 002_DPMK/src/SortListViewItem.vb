@@ -22,8 +22,8 @@ Public Class SortListViewItem
     End Sub
 
     Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
-        Dim a As String = If(CType(x, ListViewItem).SubItems.Count > g_Column, CType(x, ListViewItem).SubItems(g_Column).Text, "")
-        Dim b As String = If(CType(y, ListViewItem).SubItems.Count > g_Column, CType(y, ListViewItem).SubItems(g_Column).Text, "")
+        Dim a As String = TextOf(x)
+        Dim b As String = TextOf(y)
         Dim result As Integer
         If g_IsNumber Then
             result = NumberOf(a).CompareTo(NumberOf(b))
@@ -32,6 +32,12 @@ Public Class SortListViewItem
         End If
         If g_Order = SortOrder.Descending Then Return -result
         Return result
+    End Function
+
+    Private Function TextOf(ByVal Item As Object) As String
+        Dim cells As ListViewItem.ListViewSubItemCollection = CType(Item, ListViewItem).SubItems
+        If cells.Count > g_Column Then Return cells(g_Column).Text
+        Return ""
     End Function
 
     Private Shared Function NumberOf(ByVal Text As String) As Long

@@ -78,6 +78,13 @@ Public Class DPMKTests
         Return seen
     End Function
 
+    ''' <summary>
+    ''' Clicks the header of Column, as a user does, so the list's ColumnClick handler runs.
+    ''' </summary>
+    Private Shared Sub ClickColumn(ByVal Form As DPMKMain, ByVal Column As Integer)
+        GetType(ListView).GetMethod("OnColumnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Form.lstProcess, {New ColumnClickEventArgs(Column)})
+    End Sub
+
     Private Shared Function State(ByVal Id As Integer) As Char
         Dim stat As String = File.ReadAllText("/proc/" & Id & "/stat")
         Return stat(stat.LastIndexOf(")"c) + 2)
@@ -87,7 +94,7 @@ Public Class DPMKTests
     Public Sub ColumnClickSortsTextBothWaysAndNumbersByValue()
         Dim form As New DPMKMain
         form.Show()
-        Dim click = Sub(index As Integer) GetType(ListView).GetMethod("OnColumnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form.lstProcess, {New ColumnClickEventArgs(index)})
+        Dim click = Sub(index As Integer) ClickColumn(form, index)
         Dim column = Function(index As Integer, value As Func(Of String, Object)) form.lstProcess.Items.Cast(Of ListViewItem).Select(Function(row) value(row.SubItems(index).Text)).ToList()
         Dim text As List(Of Object) = column(0, Function(s) s)
         click(0)
@@ -213,7 +220,7 @@ Public Class DPMKTests
         WithChild("/bin/sh", "-c ""exec >/dev/null; sleep 60 & sleep 60 & while :; do wait; done""", Sub(form, p, row)
                                                                                    Assert.True(SpinWait.SpinUntil(Function() GetChildProcesses(p.Id).Length = 2, 5000))
                                                                                    Dim children As AdvProcessInfo() = GetChildProcesses(p.Id)
-                                                                                   GetType(ListView).GetMethod("OnColumnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form.lstProcess, {New ColumnClickEventArgs(1)})
+                                                                                   ClickColumn(form, 1)
                                                                                    Assert.True(Answer(Of AskBox)(Sub(box) box.btnYes.PerformClick(), AddressOf form.mnuTerminateTree.PerformClick))
                                                                                    Assert.EndsWith("Process tree terminated successfully.", form.sbLastAction.Text)
                                                                                    Assert.True(p.WaitForExit(5000))
