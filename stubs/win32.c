@@ -1,7 +1,7 @@
 /*
  * A stand-in for the Windows process API, for running AdvProcess under Mono on Linux.
- * AdvProcess.dll.config maps kernel32, psapi, ntdll, advapi32 and shell32 to this library, which
- * answers the 23 calls AdvProcess makes from this machine's real processes (/proc, kill, ptrace,
+ * AdvProcess.dll.config maps kernel32, psapi, ntdll, advapi32, shell32 and user32 to this library,
+ * which answers the 24 calls AdvProcess makes from this machine's real processes (/proc, kill, ptrace,
  * nice, sched affinity, passwd). Failures return 0 and set errno to the Win32 error code.
  */
 #define _GNU_SOURCE
@@ -76,7 +76,9 @@ typedef struct {
 typedef struct {
   int32_t ExitStatus;
   void *PebBaseAddress;
-  uint32_t AffinityMask, BasePriority, UniqueProcessId, InheritedFromUniqueProcessId;
+  uintptr_t AffinityMask;
+  uint32_t BasePriority;
+  uintptr_t UniqueProcessId, InheritedFromUniqueProcessId;
 } ProcessBasicInformation;
 typedef struct {
   int32_t dwSize, cntUsage, th32ProcessID;
@@ -85,19 +87,22 @@ typedef struct {
   char szExeFile[260];
 } ProcessEntry32;
 typedef struct {
-  uint32_t cb, PageFaultCount, PeakWorkingSetSize, WorkingSetSize, QuotaPeakPagedPoolUsage,
-      QuotaPagedPoolUsage, QuotaPeakNonPagedPoolUsage, QuotaNonPagedPoolUsage, PagefileUsage,
-      PeakPagefileUsage, PrivateUsage;
+  uint32_t cb, PageFaultCount;
+  size_t PeakWorkingSetSize, WorkingSetSize, QuotaPeakPagedPoolUsage, QuotaPagedPoolUsage,
+      QuotaPeakNonPagedPoolUsage, QuotaNonPagedPoolUsage, PagefileUsage, PeakPagefileUsage, PrivateUsage;
 } ProcessMemoryCountersEx;
 typedef struct {
-  uint32_t cb, CommitTotal, CommitLimit, CommitPeak, PhysicalTotal, PhysicalAvailable, SystemCache,
-      KernelTotal, KernelPaged, KernelNonpaged, PageSize, HandleCount, ProcessCount, ThreadCount;
+  uint32_t cb;
+  size_t CommitTotal, CommitLimit, CommitPeak, PhysicalTotal, PhysicalAvailable, SystemCache, KernelTotal,
+      KernelPaged, KernelNonpaged, PageSize;
+  uint32_t HandleCount, ProcessCount, ThreadCount;
 } PerformanceInformation;
-/* SystemInfo's explicit offsets give each pointer field 4 bytes. */
 typedef struct {
   uint16_t wProcessorArchitecture, wReserved;
-  uint32_t dwPageSize, lpMinimumApplicationAddress, lpMaximumApplicationAddress,
-      dwActiveProcessorMask, dwNumberOfProcessors, dwProcessorType, dwAllocationGranularity;
+  uint32_t dwPageSize;
+  void *lpMinimumApplicationAddress, *lpMaximumApplicationAddress;
+  uintptr_t dwActiveProcessorMask;
+  uint32_t dwNumberOfProcessors, dwProcessorType, dwAllocationGranularity;
   uint16_t wProcessorLevel, wProcessorRevision;
 } SystemInfo;
 typedef struct { void *Process, *Thread; uint32_t Id, ThreadId; } ProcessInformation;
@@ -369,25 +374,27 @@ int SetPriorityClass(void *h, int cls) {
   LEAVE(1);
 }
 
-/* The low 32 bits of a process's affinity; 0 when it can't be read. */
-static int affinity_mask(int pid, uint32_t *mask) {
+#define MASK_BITS (int)(8 * sizeof(uintptr_t))
+
+/* The pointer-sized low bits of a process's affinity; 0 when it can't be read. */
+static int affinity_mask(int pid, uintptr_t *mask) {
   cpu_set_t set;
   *mask = 0;
   if (sched_getaffinity(pid, sizeof set, &set) != 0) return 0;
-  for (int i = 0; i < 32; i++)
-    if (CPU_ISSET(i, &set)) *mask |= 1u << i;
+  for (int i = 0; i < MASK_BITS; i++)
+    if (CPU_ISSET(i, &set)) *mask |= (uintptr_t)1 << i;
   return 1;
 }
 
-int GetProcessAffinityMask(void *h, int *process_mask, int *system_mask) {
+int GetProcessAffinityMask(void *h, uintptr_t *process_mask, uintptr_t *system_mask) {
   ENTER;
   int err, cpus = get_nprocs();
-  uint32_t pm;
+  uintptr_t pm;
   Handle *p = process_handle(h, PROCESS_QUERY, &err);
   if (!p) FAIL(err);
   if (!affinity_mask(p->pid, &pm)) FAIL(ERROR_INVALID_PARAMETER);
-  *process_mask = (int)pm;
-  *system_mask = (int)(cpus >= 32 ? 0xFFFFFFFFu : (1u << cpus) - 1);
+  *process_mask = pm;
+  *system_mask = cpus >= MASK_BITS ? UINTPTR_MAX : ((uintptr_t)1 << cpus) - 1;
   LEAVE(1);
 }
 
@@ -405,9 +412,9 @@ int GetProcessMemoryInfo(void *h, ProcessMemoryCountersEx *pmc, int size) {
   memset(pmc, 0, sizeof *pmc);
   pmc->cb = sizeof *pmc;
   pmc->PageFaultCount = (uint32_t)(minflt + majflt);
-  pmc->WorkingSetSize = rss > 0 ? (uint32_t)(rss * 1024) : 0;
-  pmc->PeakWorkingSetSize = hwm > 0 ? (uint32_t)(hwm * 1024) : 0;
-  pmc->PrivateUsage = pmc->PagefileUsage = anon > 0 ? (uint32_t)(anon * 1024) : 0;
+  pmc->WorkingSetSize = rss > 0 ? (size_t)rss * 1024 : 0;
+  pmc->PeakWorkingSetSize = hwm > 0 ? (size_t)hwm * 1024 : 0;
+  pmc->PrivateUsage = pmc->PagefileUsage = anon > 0 ? (size_t)anon * 1024 : 0;
   LEAVE(1);
 }
 
@@ -427,9 +434,9 @@ int GetPerformanceInfo(PerformanceInformation *pi, uint32_t size) {
   long page = sysconf(_SC_PAGESIZE);
   memset(pi, 0, sizeof *pi);
   pi->cb = sizeof *pi;
-  pi->PageSize = (uint32_t)page;
-  pi->PhysicalTotal = (uint32_t)((unsigned long long)si.totalram * si.mem_unit / page);
-  pi->PhysicalAvailable = (uint32_t)((unsigned long long)si.freeram * si.mem_unit / page);
+  pi->PageSize = (size_t)page;
+  pi->PhysicalTotal = (size_t)((unsigned long long)si.totalram * si.mem_unit / page);
+  pi->PhysicalAvailable = (size_t)((unsigned long long)si.freeram * si.mem_unit / page);
   each_process(count_process, pi);
   return 1;
 }
@@ -698,15 +705,15 @@ int NtQueryInformationProcess(void *h, int cls, ProcessBasicInformation *info, i
   if (len < (int)sizeof *info) LEAVE((int)0xC0000004);
   ProcStat st;
   if (!read_stat(p->pid, &st, NULL, NULL) || st.state == 'Z') LEAVE((int)0xC000010A);
-  uint32_t mask;
+  uintptr_t mask;
   affinity_mask(p->pid, &mask);
   memset(info, 0, sizeof *info);
   info->ExitStatus = 259;
   info->PebBaseAddress = build_mirror(p->pid);
   info->AffinityMask = mask;
   info->BasePriority = (uint32_t)classes[class_of_nice(st.nice)].base;
-  info->UniqueProcessId = (uint32_t)p->pid;
-  info->InheritedFromUniqueProcessId = (uint32_t)st.ppid;
+  info->UniqueProcessId = (uintptr_t)p->pid;
+  info->InheritedFromUniqueProcessId = (uintptr_t)st.ppid;
   if (ret_len) *ret_len = sizeof *info;
   LEAVE(0);
 }
@@ -716,7 +723,7 @@ static int within(const char *a, uint32_t size, const char *base, size_t len) {
   return a >= base && a <= base + len && size <= (size_t)(base + len - a);
 }
 
-int ReadProcessMemory(void *h, const void *address, void *buf, uint32_t size, int *read) {
+int ReadProcessMemory(void *h, const void *address, void *buf, uint32_t size, intptr_t *read) {
   ENTER;
   int err;
   Handle *p = process_handle(h, PROCESS_VM_READ, &err);
@@ -726,7 +733,7 @@ int ReadProcessMemory(void *h, const void *address, void *buf, uint32_t size, in
   const char *a = address;
   if (!m || (!within(a, size, m->base, m->size) && !within(a, size, (char *)m->peb, sizeof(Peb)))) FAIL(ERROR_PARTIAL_COPY);
   memcpy(buf, a, size);
-  if (read) *read = (int)size;
+  if (read) *read = (intptr_t)size;
   LEAVE(1);
 }
 
@@ -862,5 +869,16 @@ int SHGetFileInfoA(const char *path, int attributes, SHFileInfo *info, int size,
   memset(info, 0, sizeof *info);
   info->hIcon = bitmap;
   snprintf(info->DisplayName, sizeof info->DisplayName, "%s", base_name(path));
+  return 1;
+}
+
+/* DestroyIcon (user32): frees the GDI+ bitmap that SHGetFileInfoA gave as the icon. */
+int DestroyIcon(void *icon) {
+  void *gdiplus = dlopen("libgdiplus.so.0", RTLD_LAZY);
+  int (*dispose)(void *) = gdiplus ? dlsym(gdiplus, "GdipDisposeImage") : NULL;
+  if (!icon || !dispose || dispose(icon) != 0) {
+    errno = ERROR_INVALID_HANDLE;
+    return 0;
+  }
   return 1;
 }

@@ -67,23 +67,26 @@ Partial Public MustInherit Class AdvProcess
   End Structure
 
   ''' <summary>
-  ''' wProcessorArchitecture overlays the low 16 bits of dwOemId. The fixed offsets give each
-  ''' pointer field 4 bytes.
+  ''' wProcessorArchitecture is the low 16 bits of dwOemId and wReserved the high. Each pointer
+  ''' field takes the process's pointer size.
   ''' </summary>
-  <StructLayout(LayoutKind.Explicit)> _
   Public Structure SystemInfo
-    <FieldOffset(0)> Dim dwOemId As UInt32
-    <FieldOffset(0)> Dim wProcessorArchitecture As UInt16
-    <FieldOffset(2)> Dim wReserved As UInt16
-    <FieldOffset(4)> Dim dwPageSize As UInt32
-    <FieldOffset(8)> Dim lpMinimumApplicationAddress As IntPtr
-    <FieldOffset(12)> Dim lpMaximumApplicationAddress As IntPtr
-    <FieldOffset(16)> Dim dwActiveProcessorMask As IntPtr
-    <FieldOffset(20)> Dim dwNumberOfProcessors As UInt32
-    <FieldOffset(24)> Dim dwProcessorType As UInt32
-    <FieldOffset(28)> Dim dwAllocationGranularity As UInt32
-    <FieldOffset(32)> Dim wProcessorLevel As UInt16
-    <FieldOffset(34)> Dim wProcessorRevision As UInt16
+    Dim wProcessorArchitecture As UInt16
+    Dim wReserved As UInt16
+    Dim dwPageSize As UInt32
+    Dim lpMinimumApplicationAddress As IntPtr
+    Dim lpMaximumApplicationAddress As IntPtr
+    Dim dwActiveProcessorMask As IntPtr
+    Dim dwNumberOfProcessors As UInt32
+    Dim dwProcessorType As UInt32
+    Dim dwAllocationGranularity As UInt32
+    Dim wProcessorLevel As UInt16
+    Dim wProcessorRevision As UInt16
+    ReadOnly Property dwOemId As UInt32
+      Get
+        Return wProcessorArchitecture Or (CUInt(wReserved) << 16)
+      End Get
+    End Property
   End Structure
 
   ''' <summary>

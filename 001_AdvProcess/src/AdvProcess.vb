@@ -50,9 +50,9 @@ Partial Public MustInherit Class AdvProcess
     Declare Function Process32Next Lib "kernel32.dll" (ByVal Snapshot As IntPtr, ByRef PE32 As ProcessEntry32) As Integer
     Declare Function GetPriorityClass Lib "kernel32.dll" (ByVal Process As IntPtr) As Integer
     ''' <summary>
-    ''' Both masks are 32-bit here, so at most processors 0 to 31 are represented.
+    ''' Both masks are pointer-sized: processors 0 to 31 in a 32-bit process, 0 to 63 in a 64-bit one.
     ''' </summary>
-    Declare Function GetProcessAffinityMask Lib "kernel32.dll" (ByVal Process As IntPtr, ByRef ProcessAffinityMask As Integer, ByRef SystemProcessAffinityMask As Integer) As Integer
+    Declare Function GetProcessAffinityMask Lib "kernel32.dll" (ByVal Process As IntPtr, ByRef ProcessAffinityMask As IntPtr, ByRef SystemProcessAffinityMask As IntPtr) As Integer
     Declare Function GetProcessIoCounters Lib "kernel32.dll" (ByVal Process As IntPtr, ByRef IOC As IoCounters) As Integer
     Declare Function SetPriorityClass Lib "kernel32.dll" (ByVal Process As IntPtr, ByVal PriorityClass As ProcessPriorityClass) As Integer
     Declare Function SetProcessAffinityMask Lib "kernel32.dll" (ByVal Process As IntPtr, ByRef ProcessAffinityMask As Integer) As Integer
@@ -67,7 +67,7 @@ Partial Public MustInherit Class AdvProcess
     ''' The handle needs VmRead access. Addresses refer to the target's memory. A result of 0 means
     ''' failure.
     ''' </summary>
-    Declare Function ReadProcessMemory Lib "kernel32.dll" (ByVal Process As IntPtr, ByVal BaseAddress As IntPtr, ByVal Buffer As IntPtr, ByVal Size As UInt32, ByRef NumberOfBytesRead As Integer) As Integer
+    Declare Function ReadProcessMemory Lib "kernel32.dll" (ByVal Process As IntPtr, ByVal BaseAddress As IntPtr, ByVal Buffer As IntPtr, ByVal Size As UInt32, ByRef NumberOfBytesRead As IntPtr) As Integer
     'https://msdn.microsoft.com/en-us/library/windows/desktop/aa379295(v=vs.85).aspx
     Declare Function OpenProcessToken Lib "advapi32.dll" (ByVal Process As IntPtr, ByVal DesiredAccess As Integer, ByRef Token As IntPtr) As Integer
 
@@ -97,6 +97,7 @@ Partial Public MustInherit Class AdvProcess
     Declare Function LookupAccountSid Lib "advapi32.dll" (<MarshalAs(UnmanagedType.LPStr)> ByVal SystemName As String, ByVal Sid As IntPtr, ByVal AccountName As Text.StringBuilder, ByRef AccountNameLength As UInt32, ByVal DomainName As Text.StringBuilder, ByRef DomainNameLength As UInt32, ByRef use As Integer) As Integer
 
     Declare Function GetGuiResources Lib "user32.dll" (ByVal Process As IntPtr, ByVal Flags As ObjectFlags) As Integer
+    Declare Function DestroyIcon Lib "user32.dll" (ByVal Icon As IntPtr) As Integer
 
     Declare Function SHGetFileInfo Lib "shell32.dll" Alias "SHGetFileInfoA" (ByVal Path As String, ByVal FileAttributes As Integer, ByVal FileInfo As IntPtr, ByVal SizeFileInfo As Integer, ByVal Flags As Integer) As Integer
   End Class
@@ -174,7 +175,7 @@ Partial Public MustInherit Class AdvProcess
     Dim hSnapshot As IntPtr = AdvProcessAPI.CreateToolhelp32Snapshot(SnapshotFlags.Process, 0)
     If hSnapshot = IntPtr.Zero Then Return Nothing
     pe32.dwSize = ProcessEntry32.Size
-    If AdvProcessAPI.Process32First(hSnapshot, pe32) = 0 Then Return Nothing
+    If AdvProcessAPI.Process32First(hSnapshot, pe32) = 0 Then AdvProcessAPI.CloseHandle(hSnapshot) : Return Nothing
     Do
       ' The process's own entry is skipped, so an entry whose parent id equals its own id is never
       ' counted as its child.
@@ -213,7 +214,7 @@ Partial Public MustInherit Class AdvProcess
     Dim hSnapshot As IntPtr = AdvProcessAPI.CreateToolhelp32Snapshot(SnapshotFlags.Process, 0)
     Dim pe32 As New ProcessEntry32 With {.dwSize = ProcessEntry32.Size}
     If hSnapshot = IntPtr.Zero Then Return Nothing
-    If AdvProcessAPI.Process32First(hSnapshot, pe32) = 0 Then Return Nothing
+    If AdvProcessAPI.Process32First(hSnapshot, pe32) = 0 Then AdvProcessAPI.CloseHandle(hSnapshot) : Return Nothing
     Do
       cl.Add(New AdvProcessInfo(pe32.th32ProcessID))
     Loop While AdvProcessAPI.Process32Next(hSnapshot, pe32)
@@ -223,10 +224,10 @@ Partial Public MustInherit Class AdvProcess
 
 
   Public Shared Function GetProcessDomainUsername(ByVal ProcessId As Integer) As String
+    Dim hProcess, hToken, tokenBuffer As IntPtr
     Try
       Dim sn As SidNameUse
-      Dim hProcess As IntPtr = OpenProcessInfo(ProcessId)
-      Dim hToken As IntPtr
+      hProcess = OpenProcessInfo(ProcessId)
       Dim userSi As Text.StringBuilder = New Text.StringBuilder(260)
       Dim userDo As Text.StringBuilder = New Text.StringBuilder(260)
       Dim tokenSize As Integer = 0
@@ -241,21 +242,24 @@ Partial Public MustInherit Class AdvProcess
       Call AdvProcessAPI.GetTokenInformation(hToken, TokenInformationClass.TokenUser, IntPtr.Zero, tokenSize, RefLen)
       tokenSize = RefLen : RefLen = 0
 
-      Dim tokenBuffer As IntPtr = Marshal.AllocHGlobal(tokenSize)
+      tokenBuffer = Marshal.AllocHGlobal(tokenSize)
       ' Get the user token.
       If AdvProcessAPI.GetTokenInformation(hToken, TokenInformationClass.TokenUser, tokenBuffer, tokenSize, RefLen) = 0 Then
         Return "<Error: " & FormatHex(Err.LastDllError, PtrSize * 2) & ">"
       End If
       Dim ti As TokenUser
       ' TokenUser holds a pointer to the SID inside tokenBuffer. The buffer must therefore stay
-      ' allocated until LookupAccountSid has run, which is why it is freed afterwards.
+      ' allocated until LookupAccountSid has run, which is why Finally frees it.
       ti = Marshal.PtrToStructure(tokenBuffer, GetType(TokenUser))
       If AdvProcessAPI.LookupAccountSid(Nothing, ti.User.Sid, userSi, usize, userDo, dsize, sn) = 0 Then Return "<Error: " & FormatHex(Err.LastDllError, PtrSize * 2) & ">"
       Dim value As String = userDo.ToString & "\" & userSi.ToString
-      Marshal.FreeHGlobal(tokenBuffer)
       Return value
     Catch ex As Exception
       Return ex.Message
+    Finally
+      Marshal.FreeHGlobal(tokenBuffer)
+      AdvProcessAPI.CloseHandle(hToken)
+      AdvProcessAPI.CloseHandle(hProcess)
     End Try
   End Function
 
@@ -314,7 +318,7 @@ Partial Public MustInherit Class AdvProcess
   End Function
 
   ''' <summary>
-  ''' Opens its own handle from Pbi.UniqueProcessId and closes it on the success path.
+  ''' Opens its own handle from Pbi.UniqueProcessId and closes it on every path.
   ''' </summary>
   Public Shared Function GetProcessPeb(ByVal Pbi As ProcessBasicInformation, ByRef Peb As Object) As Boolean
     Dim Process As IntPtr = OpenProcessInfo(Pbi.UniqueProcessId)
@@ -326,7 +330,7 @@ Partial Public MustInherit Class AdvProcess
       Return False
     End If
     PebPointer = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(PEB)))
-    If AdvProcessAPI.ReadProcessMemory(Process, Pbi.PebBaseAddress, PebPointer, Peb.Size, RefLen) = 0 Then Return EndFunctionWithError("GetProcessPeb()!ReadProcessMemory", PebPointer, Err.LastDllError)
+    If AdvProcessAPI.ReadProcessMemory(Process, Pbi.PebBaseAddress, PebPointer, Peb.Size, RefLen) = 0 Then AdvProcessAPI.CloseHandle(Process) : Return EndFunctionWithError("GetProcessPeb()!ReadProcessMemory", PebPointer, Err.LastDllError)
     Peb = Marshal.PtrToStructure(PebPointer, GetType(PEB))
     Call AdvProcessAPI.CloseHandle(Process)
     Call Marshal.FreeHGlobal(PebPointer)
@@ -352,7 +356,7 @@ Partial Public MustInherit Class AdvProcess
   End Function
 
   ''' <summary>
-  ''' Same chain as the handle overload, but it opens the handle from ProcessId.
+  ''' Same chain as the handle overload, but it opens the handle from ProcessId and closes it.
   ''' </summary>
   Public Shared Function GetProcessParametersInfo(ByVal ProcessId As Integer, ByRef Upp As Object) As Boolean
     Dim UppPointer As IntPtr = Nothing
@@ -360,13 +364,14 @@ Partial Public MustInherit Class AdvProcess
 
     If Process = IntPtr.Zero Then Return False
     Dim Peb As New PEB
-    If GetProcessPeb(Process, Peb) = False Then Return False
-    If Peb.ProcessParameters = IntPtr.Zero Then Return False
+    If GetProcessPeb(Process, Peb) = False Then AdvProcessAPI.CloseHandle(Process) : Return False
+    If Peb.ProcessParameters = IntPtr.Zero Then AdvProcessAPI.CloseHandle(Process) : Return False
     UppPointer = Marshal.AllocHGlobal(RtlUserProcessParameters.Size)
-    If AdvProcessAPI.ReadProcessMemory(Process, Peb.ProcessParameters, UppPointer, RtlUserProcessParameters.Size, RefLen) = 0 Then Return EndFunctionWithError("GetProcessParametersInfo()!ReadProcessMemory", UppPointer, Err.LastDllError)
+    If AdvProcessAPI.ReadProcessMemory(Process, Peb.ProcessParameters, UppPointer, RtlUserProcessParameters.Size, RefLen) = 0 Then AdvProcessAPI.CloseHandle(Process) : Return EndFunctionWithError("GetProcessParametersInfo()!ReadProcessMemory", UppPointer, Err.LastDllError)
     Peb = Nothing
     Upp = Marshal.PtrToStructure(UppPointer, GetType(RtlUserProcessParameters))
     Call Marshal.FreeHGlobal(UppPointer)
+    AdvProcessAPI.CloseHandle(Process)
     Return True
   End Function
 
@@ -436,7 +441,7 @@ Partial Public MustInherit Class AdvProcess
     Dim hSnapshot As IntPtr = AdvProcessAPI.CreateToolhelp32Snapshot(SnapshotFlags.Process, 0)
     If hSnapshot = 0 Then Return False
     Dim pe32Test As New ProcessEntry32 With {.dwSize = ProcessEntry32.Size}
-    If AdvProcessAPI.Process32First(hSnapshot, pe32Test) = 0 Then Return False
+    If AdvProcessAPI.Process32First(hSnapshot, pe32Test) = 0 Then AdvProcessAPI.CloseHandle(hSnapshot) : Return False
     Do
       If pe32Test.th32ProcessID <> ProcessId Then Continue Do
       AdvProcessAPI.CloseHandle(hSnapshot)
@@ -504,6 +509,8 @@ Partial Public MustInherit Class AdvProcess
     End If
     pi = Marshal.PtrToStructure(ps, GetType(ProcessInformation))
     Marshal.FreeHGlobal(ps)
+    AdvProcessAPI.CloseHandle(pi.Thread)
+    AdvProcessAPI.CloseHandle(pi.Process)
     Return New AdvProcessInfo(pi.Id)
   End Function
 #End Region
@@ -618,8 +625,8 @@ Partial Public MustInherit Class AdvProcess
         Dim Pbi As New ProcessBasicInformation
         Dim Peb As New PEB
         If hProcess = 0 Then Return DebuggedState.Unknown
-        If GetProcessBasicInformation(hProcess, Pbi) = False Then Return DebuggedState.Unknown
-        If GetProcessPeb(Pbi, Peb) = False Then Return DebuggedState.Unknown
+        If GetProcessBasicInformation(hProcess, Pbi) = False Then AdvProcessAPI.CloseHandle(hProcess) : Return DebuggedState.Unknown
+        If GetProcessPeb(Pbi, Peb) = False Then AdvProcessAPI.CloseHandle(hProcess) : Return DebuggedState.Unknown
         AdvProcessAPI.CloseHandle(hProcess)
         ' The PEB byte maps straight onto the enum: 0 is NotDebugged and 1 is Debugged.
         Return Peb.BeingDebugged
@@ -651,7 +658,7 @@ Partial Public MustInherit Class AdvProcess
         hHandle = OpenProcessInfo(g_Id)
         If hHandle = IntPtr.Zero Then Return ArchitectureInfo.Unknown
         Dim IsWow64 As Boolean = False
-        If AdvProcessAPI.IsWow64Process(hHandle, IsWow64) = 0 Then Return ArchitectureInfo.Unknown
+        If AdvProcessAPI.IsWow64Process(hHandle, IsWow64) = 0 Then AdvProcessAPI.CloseHandle(hHandle) : Return ArchitectureInfo.Unknown
         AdvProcessAPI.CloseHandle(hHandle)
         If Not IsWow64 Then Return GetSystemArchitecture()
         ' CShort(True) = -1, negated to 1, which is ArchitectureInfo.x86.
@@ -689,6 +696,7 @@ Partial Public MustInherit Class AdvProcess
         Dim top As Integer = CType((Height - 16) / 2, Integer)
         gr.DrawIcon(Icon.FromHandle((shfi.hIcon)), New Rectangle(left, top, 16, 16))
         gr.Dispose()
+        AdvProcessAPI.DestroyIcon(shfi.hIcon)
         Call Marshal.FreeHGlobal(val)
         Return bit
       End Get
@@ -766,20 +774,21 @@ Partial Public MustInherit Class AdvProcess
 
 
     ''' <summary>
-    ''' Processor affinity of a process as a 32-bit mask.
+    ''' Processor affinity of a process as a pointer-sized mask.
     ''' </summary>
     Public Class ProcessAffinityInfo
-      Private g_AffinityMask As Integer
+      Private g_AffinityMask As Long
       ''' <summary>
       ''' Returns Nothing when the mask cannot be read.
       ''' </summary>
       Public Shared Function GetAffinityInfo(ByVal ProcessId As UInt32) As ProcessAffinityInfo
         Dim hProcess As IntPtr = OpenProcessInfo(ProcessId)
-        Dim am, sm As Integer
-        If AdvProcessAPI.GetProcessAffinityMask(hProcess, am, sm) = 0 Then Return Nothing
-        Return New ProcessAffinityInfo(am)
+        Dim am, sm As IntPtr
+        If AdvProcessAPI.GetProcessAffinityMask(hProcess, am, sm) = 0 Then AdvProcessAPI.CloseHandle(hProcess) : Return Nothing
+        AdvProcessAPI.CloseHandle(hProcess)
+        Return New ProcessAffinityInfo(am.ToInt64)
       End Function
-      Private Sub New(ByVal AffinityMask As Integer)
+      Private Sub New(ByVal AffinityMask As Long)
         g_AffinityMask = AffinityMask
       End Sub
 
@@ -799,8 +808,9 @@ Partial Public MustInherit Class AdvProcess
       Private g_CommandLineInfo As String
       Private g_ImagePathInfo As String
       Friend Sub New(ByVal ProcessId As UInt32)
+        Dim hProcess As IntPtr
         Try
-          Dim hProcess As IntPtr = OpenProcessInfo(ProcessId)
+          hProcess = OpenProcessInfo(ProcessId)
           Dim Pbi As New ProcessBasicInformation
           Dim Peb As New PEB
           Dim Upp As New RtlUserProcessParameters
@@ -833,6 +843,8 @@ Partial Public MustInherit Class AdvProcess
         Catch ex As Exception
           MsgBox(ex.Message & vbCrLf & ex.StackTrace)
           Me.Finalize()
+        Finally
+          AdvProcessAPI.CloseHandle(hProcess)
         End Try
       End Sub
       Public ReadOnly Property ImagePath As String
@@ -876,14 +888,15 @@ Partial Public MustInherit Class AdvProcess
         If hProcess = 0 Then Exit Sub
         Dim LdrData As New PebLdrData
         Dim Ldm As New LdrModule
-        If GetProcessLdrData(hProcess, LdrData) = False Then Exit Sub
+        If GetProcessLdrData(hProcess, LdrData) = False Then AdvProcessAPI.CloseHandle(hProcess) : Exit Sub
         ' FLink points at the first module's entry, not at a list head.
         If GetProcessLdrDataTable(hProcess, LdrData.InLoadOrderModuleList.FLink, Ldm) = False Then
+          AdvProcessAPI.CloseHandle(hProcess)
           Exit Sub
         End If
         g_ModuleProcessId = ProcessId
         g_ModuleInfoList = New List(Of ModuleInfo)
-        ' The walk ends at the first entry read with a DllBase of zero.
+        ' The walk ends at the first entry read with a DllBase of zero, or at an entry that can't be read.
         Do
           ModuleFullName = Nothing
           ModuleBaseName = Nothing
@@ -891,7 +904,7 @@ Partial Public MustInherit Class AdvProcess
           ReadProcessUnicodeString(hProcess, Ldm.BaseDllName, ModuleBaseName)
           ReadProcessUnicodeString(hProcess, Ldm.FullDllName, ModuleFullName)
           g_ModuleInfoList.Add(New ModuleInfo(ModuleBaseName, ModuleFullName, Ldm.DllBase, Ldm.EntryPoint, Ldm.SizeOfImage))
-          GetProcessLdrDataTable(hProcess, Ldm.InLoadOrderModuleList.FLink, Ldm)
+          If GetProcessLdrDataTable(hProcess, Ldm.InLoadOrderModuleList.FLink, Ldm) = False Then Exit Do
         Loop While Ldm.DllBase <> 0
         AdvProcessAPI.CloseHandle(hProcess)
       End Sub
@@ -979,11 +992,11 @@ Partial Public MustInherit Class AdvProcess
     ''' </summary>
     Public Class ProcessMemoryInfo
       Private g_PageFaultCount As UInt32
-      Private g_WorkingSetSize As UInt32
-      Private g_PageFileUsage As UInt32
-      Private g_PrivateUsage As UInt32
-      Private g_CurrentNonPagedPoolUsage As UInt32
-      Private g_CurrentPagedPoolUsage As UInt32
+      Private g_WorkingSetSize As ULong
+      Private g_PageFileUsage As ULong
+      Private g_PrivateUsage As ULong
+      Private g_CurrentNonPagedPoolUsage As ULong
+      Private g_CurrentPagedPoolUsage As ULong
       Friend Sub New(ByVal ProcessId As UInt32)
         Dim pmce As New ProcessMemoryCountersEx
         Dim hProcess As IntPtr = OpenProcessInfo(ProcessId)
@@ -1001,44 +1014,45 @@ Partial Public MustInherit Class AdvProcess
           ' cb must equal the structure size, or GetProcessMemoryInfo rejects the call.
           pmce.cb = ProcessMemoryCountersEx.Size
           If AdvProcessAPI.GetProcessMemoryInfo(hProcess, pmce, pmce.cb) = 0 Then
+            AdvProcessAPI.CloseHandle(hProcess)
             Exit Sub
           End If
-          g_PrivateUsage = pmce.PrivateUsage
+          g_PrivateUsage = pmce.PrivateUsage.ToUInt64
           g_PageFaultCount = pmce.PageFaultCount
-          g_PageFileUsage = pmce.PagefileUsage
-          g_CurrentPagedPoolUsage = pmce.QuotaPagedPoolUsage
-          g_CurrentNonPagedPoolUsage = pmce.QuotaNonPagedPoolUsage
-          g_WorkingSetSize = pmce.WorkingSetSize
+          g_PageFileUsage = pmce.PagefileUsage.ToUInt64
+          g_CurrentPagedPoolUsage = pmce.QuotaPagedPoolUsage.ToUInt64
+          g_CurrentNonPagedPoolUsage = pmce.QuotaNonPagedPoolUsage.ToUInt64
+          g_WorkingSetSize = pmce.WorkingSetSize.ToUInt64
           AdvProcessAPI.CloseHandle(hProcess)
         End If
       End Sub
-      Public ReadOnly Property PrivateUsage As Integer
+      Public ReadOnly Property PrivateUsage As ULong
         Get
           Return g_PrivateUsage
         End Get
       End Property
 
-      Public ReadOnly Property PageFaultCount As Integer
+      Public ReadOnly Property PageFaultCount As UInt32
         Get
           Return g_PageFaultCount
         End Get
       End Property
-      Public ReadOnly Property PagefileUsage As Integer
+      Public ReadOnly Property PagefileUsage As ULong
         Get
           Return g_PageFileUsage
         End Get
       End Property
-      Public ReadOnly Property WorkingSet As Integer
+      Public ReadOnly Property WorkingSet As ULong
         Get
           Return g_WorkingSetSize
         End Get
       End Property
-      Public ReadOnly Property PagedPoolUsage As Integer
+      Public ReadOnly Property PagedPoolUsage As ULong
         Get
           Return g_CurrentPagedPoolUsage
         End Get
       End Property
-      Public ReadOnly Property NonPagedPoolUsage As Integer
+      Public ReadOnly Property NonPagedPoolUsage As ULong
         Get
           Return g_CurrentNonPagedPoolUsage
         End Get

@@ -4,8 +4,8 @@ Partial Public MustInherit Class AdvProcess
   ''' Two 32-bit halves of a 64-bit count of 100-nanosecond intervals.
   ''' </summary>
   Public Structure FileTime
-    Dim dwHighDateTime As UInt32
     Dim dwLowDateTime As UInt32
+    Dim dwHighDateTime As UInt32
     Public Shared ReadOnly Property Size As Integer
       Get
         Return Marshal.SizeOf(GetType(FileTime))

@@ -2,23 +2,23 @@ Imports System.Runtime.InteropServices
 Partial Public MustInherit Class AdvProcess
   ''' <summary>
   ''' Counts are in pages, so multiply by PageSize for bytes. CommitTotal 1000 with PageSize 4096 is
-  ''' 4,096,000 bytes.
+  ''' 4,096,000 bytes. From CommitTotal to PageSize the fields are pointer-sized.
   ''' </summary>
   Public Structure PerformanceInformation
     ''' <summary>
     ''' Must be set to Size before the call.
     ''' </summary>
     Dim cb As UInt32
-    Dim CommitTotal As UInt32
-    Dim CommitLimit As UInt32
-    Dim CommitPeak As UInt32
-    Dim PhysicalTotal As UInt32
-    Dim PhysicalAvailable As UInt32
-    Dim SystemCache As UInt32
-    Dim KernelTotal As UInt32
-    Dim KernelPaged As UInt32
-    Dim KernelNonpaged As UInt32
-    Dim PageSize As UInt32
+    Dim CommitTotal As UIntPtr
+    Dim CommitLimit As UIntPtr
+    Dim CommitPeak As UIntPtr
+    Dim PhysicalTotal As UIntPtr
+    Dim PhysicalAvailable As UIntPtr
+    Dim SystemCache As UIntPtr
+    Dim KernelTotal As UIntPtr
+    Dim KernelPaged As UIntPtr
+    Dim KernelNonpaged As UIntPtr
+    Dim PageSize As UIntPtr
     Dim HandleCount As UInt32
     Dim ProcessCount As UInt32
     Dim ThreadCount As UInt32

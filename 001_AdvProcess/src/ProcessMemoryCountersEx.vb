@@ -1,21 +1,21 @@
 Imports System.Runtime.InteropServices
 Partial Public MustInherit Class AdvProcess
   ''' <summary>
-  ''' Set cb to Size before GetProcessMemoryInfo. Values are bytes, and PrivateUsage is the private
-  ''' commit charge.
+  ''' Set cb to Size before GetProcessMemoryInfo. Values are pointer-sized byte counts, and
+  ''' PrivateUsage is the private commit charge.
   ''' </summary>
   Public Structure ProcessMemoryCountersEx
     Dim cb As UInt32
     Dim PageFaultCount As UInt32
-    Dim PeakWorkingSetSize As UInt32
-    Dim WorkingSetSize As UInt32
-    Dim QuotaPeakPagedPoolUsage As UInt32
-    Dim QuotaPagedPoolUsage As UInt32
-    Dim QuotaPeakNonPagedPoolUsage As UInt32
-    Dim QuotaNonPagedPoolUsage As UInt32
-    Dim PagefileUsage As UInt32
-    Dim PeakPagefileUsage As UInt32
-    Dim PrivateUsage As UInt32
+    Dim PeakWorkingSetSize As UIntPtr
+    Dim WorkingSetSize As UIntPtr
+    Dim QuotaPeakPagedPoolUsage As UIntPtr
+    Dim QuotaPagedPoolUsage As UIntPtr
+    Dim QuotaPeakNonPagedPoolUsage As UIntPtr
+    Dim QuotaNonPagedPoolUsage As UIntPtr
+    Dim PagefileUsage As UIntPtr
+    Dim PeakPagefileUsage As UIntPtr
+    Dim PrivateUsage As UIntPtr
     Public Shared ReadOnly Property Size As Integer
       Get
         Return Marshal.SizeOf(GetType(ProcessMemoryCountersEx))

@@ -38,6 +38,27 @@ Public Class AdvProcessTests
     Return stat(stat.LastIndexOf(")"c) + 2)
   End Function
 
+  ''' <summary>
+  ''' Reaches the library's own Windows declarations.
+  ''' </summary>
+  Private Class Api
+    Inherits Global.AdvProcess.AdvProcess
+    ''' <summary>
+    ''' The handle that the next open gets: the same one again while no handle is left open.
+    ''' </summary>
+    Public Shared Function NextHandle(ByVal Id As Integer) As IntPtr
+      Dim h As IntPtr = OpenProcessInfo(Id)
+      AdvProcessAPI.CloseHandle(h)
+      Return h
+    End Function
+
+    Public Shared Function NativeSystemInfo() As SystemInfo
+      Dim si As New SystemInfo
+      AdvProcessAPI.GetNativeSystemInfo(si)
+      Return si
+    End Function
+  End Class
+
   Private Shared Function EndedId() As UInt32
     Dim p As Process = Process.Start("/bin/true")
     p.WaitForExit()
@@ -59,7 +80,9 @@ Public Class AdvProcessTests
   <Fact>
   Public Sub GetProcessReadsEachDetailAndDisposeClearsThem()
     WithChild("/bin/sleep", "60", Sub(p)
+                                    Dim free As IntPtr = Api.NextHandle(p.Id)
                                     Dim info As AdvProcessInfo = GetProcess(p.Id)
+                                    Assert.Equal(free, Api.NextHandle(p.Id))
                                     Assert.Equal(CUInt(p.Id), info.Id)
                                     Assert.Equal(Dns.GetHostName() & "\" & Environment.UserName, info.DomainUsername)
                                     Assert.Equal(info.DomainUsername, GetProcessDomainUsername(p.Id))
@@ -75,6 +98,7 @@ Public Class AdvProcessTests
                                     Assert.Null(info.Name)
                                     Assert.Null(info.MemoryInfo)
                                   End Sub)
+    WithChild("/usr/bin/perl", "-e ""$x = '1' x 2300000000; sleep 60""", Sub(p) Assert.True(SpinWait.SpinUntil(Function() GetProcess(p.Id).MemoryInfo.PrivateUsage > Integer.MaxValue, 10000)))
     Dim gone As New AdvProcessInfo(EndedId())
     Assert.Equal(0UI, gone.Id)
     Assert.Null(gone.SmallIcon(32, 24))
@@ -193,6 +217,7 @@ Public Class AdvProcessTests
                                     Dim info As AdvProcessInfo = GetProcess(p.Id)
                                     Dim expected As ArchitectureInfo = If(RuntimeInformation.OSArchitecture = Architecture.X64, ArchitectureInfo.x64, ArchitectureInfo.Unknown)
                                     Assert.Equal(expected, info.Platform)
+                                    Assert.NotEqual(0UI, Api.NativeSystemInfo().dwNumberOfProcessors)
                                     Dim icon As Bitmap = info.SmallIcon(32, 24)
                                     Assert.Equal(New Size(32, 24), icon.Size)
                                   End Sub)
@@ -204,8 +229,8 @@ Public Class AdvProcessTests
                                     Dim h As IntPtr = OpenProcessInfo(p.Id)
                                     Dim pbi As New ProcessBasicInformation, peb As New PEB
                                     Assert.True(GetProcessBasicInformation(h, pbi))
-                                    Assert.Equal(CUInt(p.Id), pbi.UniqueProcessId)
-                                    Assert.Equal(Me_Id, pbi.InheritedFromUniqueProcessId)
+                                    Assert.Equal(CUInt(p.Id), pbi.UniqueProcessId.ToUInt32)
+                                    Assert.Equal(Me_Id, pbi.InheritedFromUniqueProcessId.ToUInt32)
                                     ' A second query of the process leaves the PEB where pbi found it.
                                     Assert.True(GetProcessPeb(h, peb))
                                     Assert.True(GetProcessPeb(pbi, peb))
