@@ -844,6 +844,12 @@ int CreateProcessA(const char *app, const char *cmd, void *pa, void *ta, int inh
 
 /* ---- Shell icon: a blank 16x16 placeholder, a GDI+ bitmap as Mono takes icon handles ---- */
 
+/* A function of libgdiplus, Mono's GDI+; NULL when it can't be had. */
+static void *gdiplus_fn(const char *name) {
+  void *gdiplus = dlopen("libgdiplus.so.0", RTLD_LAZY);
+  return gdiplus ? dlsym(gdiplus, name) : NULL;
+}
+
 int SHGetFileInfoA(const char *path, int attributes, SHFileInfo *info, int size, int flags) {
   struct stat sb;
   if (!path || stat(path, &sb) != 0) {
@@ -854,9 +860,9 @@ int SHGetFileInfoA(const char *path, int attributes, SHFileInfo *info, int size,
     errno = ERROR_INVALID_PARAMETER;
     return 0;
   }
-  void *gdiplus = dlopen("libgdiplus.so.0", RTLD_LAZY), *bitmap = NULL;
-  int (*create)(int, int, int, int, void *, void **) = gdiplus ? dlsym(gdiplus, "GdipCreateBitmapFromScan0") : NULL;
-  int (*startup)(uintptr_t *, void *, void *) = gdiplus ? dlsym(gdiplus, "GdiplusStartup") : NULL;
+  void *bitmap = NULL;
+  int (*create)(int, int, int, int, void *, void **) = gdiplus_fn("GdipCreateBitmapFromScan0");
+  int (*startup)(uintptr_t *, void *, void *) = gdiplus_fn("GdiplusStartup");
   struct { uint32_t version; void *callback; int suppress_thread, suppress_codecs; } input = {1, NULL, 0, 0};
   uintptr_t token;
   int status = create ? create(16, 16, 0, 0x26200A, NULL, &bitmap) : -1;
@@ -874,8 +880,7 @@ int SHGetFileInfoA(const char *path, int attributes, SHFileInfo *info, int size,
 
 /* DestroyIcon (user32): frees the GDI+ bitmap that SHGetFileInfoA gave as the icon. */
 int DestroyIcon(void *icon) {
-  void *gdiplus = dlopen("libgdiplus.so.0", RTLD_LAZY);
-  int (*dispose)(void *) = gdiplus ? dlsym(gdiplus, "GdipDisposeImage") : NULL;
+  int (*dispose)(void *) = gdiplus_fn("GdipDisposeImage");
   if (!icon || !dispose || dispose(icon) != 0) {
     errno = ERROR_INVALID_HANDLE;
     return 0;
