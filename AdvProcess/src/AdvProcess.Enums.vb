@@ -9,9 +9,6 @@ Partial Public MustInherit Class AdvProcess
     Debugged = 1
   End Enum
 
-  ''' <summary>
-  ''' x86 = 1, so Platform's conversion of True (giving 1) lands on x86.
-  ''' </summary>
   Enum ArchitectureInfo
     Unknown = -1
     x64 = 0

@@ -106,10 +106,10 @@ Partial Public MustInherit Class AdvProcess
   End Sub
 #Region "Properties"
   ''' <summary>
-  ''' Fixed width for the error text in GetProcessDomainUsername: PtrSize * 2 = 8 hex digits,
+  ''' Fixed width for the error text in GetProcessDomainUsername: ErrorCodeSize * 2 = 8 hex digits,
   ''' whatever the real pointer size.
   ''' </summary>
-  Private Const PtrSize As Byte = 4
+  Private Const ErrorCodeSize As Byte = 4
   ''' <summary>
   ''' Shared scratch variable for the lengths calls return. Only GetProcessDomainUsername reads it,
   ''' right after the call that set it.
@@ -170,7 +170,7 @@ Partial Public MustInherit Class AdvProcess
   ''' entry cannot be read.
   ''' </summary>
   Public Shared Function GetChildProcesses(ByVal ProcessId As UInt32) As AdvProcessInfo()
-    Dim cl As New List(Of AdvProcessInfo)
+    Dim children As New List(Of AdvProcessInfo)
     Dim pe32 As New ProcessEntry32
     Dim hSnapshot As IntPtr = AdvProcessAPI.CreateToolhelp32Snapshot(SnapshotFlags.Process, 0)
     If hSnapshot = IntPtr.Zero Then Return Nothing
@@ -180,10 +180,10 @@ Partial Public MustInherit Class AdvProcess
       ' The process's own entry is skipped, so an entry whose parent id equals its own id is never
       ' counted as its child.
       If pe32.th32ProcessID = ProcessId OrElse pe32.th32ParentProcessID <> ProcessId Then Continue Do
-      cl.Add(New AdvProcessInfo(pe32.th32ProcessID))
+      children.Add(New AdvProcessInfo(pe32.th32ProcessID))
     Loop While AdvProcessAPI.Process32Next(hSnapshot, pe32)
     Call AdvProcessAPI.CloseHandle(hSnapshot)
-    Return cl.ToArray
+    Return children.ToArray
   End Function
 
   ''' <summary>
@@ -191,14 +191,14 @@ Partial Public MustInherit Class AdvProcess
   ''' before the parent.
   ''' </summary>
   Public Shared Function TerminateTree(ByVal ProcessId As UInt32, Optional ByVal ExitCode As Integer = 0) As Integer
-    Dim sg() As AdvProcessInfo = AdvProcess.GetChildProcesses(ProcessId)
-    ' The +1 counts the parent. With 3 children and one failure, ss = 4 - 3 = 1.
-    Dim ss As Integer = sg.Length + 1
-    For Each sp As AdvProcessInfo In sg
-      If sp.Terminate(ExitCode) Then ss -= 1
+    Dim children() As AdvProcessInfo = AdvProcess.GetChildProcesses(ProcessId)
+    ' The +1 counts the parent. With 3 children and one failure, remaining = 4 - 3 = 1.
+    Dim remaining As Integer = children.Length + 1
+    For Each child As AdvProcessInfo In children
+      If child.Terminate(ExitCode) Then remaining -= 1
     Next
-    If AdvProcess.Terminate(ProcessId, ExitCode) Then ss -= 1
-    Return ss
+    If AdvProcess.Terminate(ProcessId, ExitCode) Then remaining -= 1
+    Return remaining
   End Function
 
   Public Shared Function GetProcess(ByVal ProcessId As UInt32) As AdvProcessInfo
@@ -210,32 +210,32 @@ Partial Public MustInherit Class AdvProcess
   ''' process that exits in between yields an object with default fields.
   ''' </summary>
   Public Shared Function GetProcesses() As AdvProcessInfo()
-    Dim cl As New List(Of AdvProcessInfo)
+    Dim processes As New List(Of AdvProcessInfo)
     Dim hSnapshot As IntPtr = AdvProcessAPI.CreateToolhelp32Snapshot(SnapshotFlags.Process, 0)
     Dim pe32 As New ProcessEntry32 With {.dwSize = ProcessEntry32.Size}
     If hSnapshot = IntPtr.Zero Then Return Nothing
     If AdvProcessAPI.Process32First(hSnapshot, pe32) = 0 Then AdvProcessAPI.CloseHandle(hSnapshot) : Return Nothing
     Do
-      cl.Add(New AdvProcessInfo(pe32.th32ProcessID))
+      processes.Add(New AdvProcessInfo(pe32.th32ProcessID))
     Loop While AdvProcessAPI.Process32Next(hSnapshot, pe32)
     AdvProcessAPI.CloseHandle(hSnapshot)
-    Return cl.ToArray
+    Return processes.ToArray
   End Function
 
 
   Public Shared Function GetProcessDomainUsername(ByVal ProcessId As Integer) As String
     Dim hProcess, hToken, tokenBuffer As IntPtr
     Try
-      Dim sn As SidNameUse
+      Dim sidUse As SidNameUse
       hProcess = OpenProcessInfo(ProcessId)
-      Dim userSi As Text.StringBuilder = New Text.StringBuilder(260)
-      Dim userDo As Text.StringBuilder = New Text.StringBuilder(260)
+      Dim userName As New Text.StringBuilder(260)
+      Dim domainName As New Text.StringBuilder(260)
       Dim tokenSize As Integer = 0
       Dim usize, dsize As Integer
       ' 260-character capacity for each name. LookupAccountSid updates these counts.
       usize = 260 : dsize = 260
       If AdvProcessAPI.OpenProcessToken(hProcess, TokenAccess.Query, hToken) = 0 Then
-        Return "<Error: " & FormatHex(Err.LastDllError, PtrSize * 2) & ">"
+        Return "<Error: " & FormatHex(Err.LastDllError, ErrorCodeSize * 2) & ">"
       End If
       ' This first call passes a zero-size buffer and is expected to fail. It only writes the
       ' required size into RefLen.
@@ -245,15 +245,14 @@ Partial Public MustInherit Class AdvProcess
       tokenBuffer = Marshal.AllocHGlobal(tokenSize)
       ' Get the user token.
       If AdvProcessAPI.GetTokenInformation(hToken, TokenInformationClass.TokenUser, tokenBuffer, tokenSize, RefLen) = 0 Then
-        Return "<Error: " & FormatHex(Err.LastDllError, PtrSize * 2) & ">"
+        Return "<Error: " & FormatHex(Err.LastDllError, ErrorCodeSize * 2) & ">"
       End If
       Dim ti As TokenUser
       ' TokenUser holds a pointer to the SID inside tokenBuffer. The buffer must therefore stay
       ' allocated until LookupAccountSid has run, which is why Finally frees it.
       ti = Marshal.PtrToStructure(tokenBuffer, GetType(TokenUser))
-      If AdvProcessAPI.LookupAccountSid(Nothing, ti.User.Sid, userSi, usize, userDo, dsize, sn) = 0 Then Return "<Error: " & FormatHex(Err.LastDllError, PtrSize * 2) & ">"
-      Dim value As String = userDo.ToString & "\" & userSi.ToString
-      Return value
+      If AdvProcessAPI.LookupAccountSid(Nothing, ti.User.Sid, userName, usize, domainName, dsize, sidUse) = 0 Then Return "<Error: " & FormatHex(Err.LastDllError, ErrorCodeSize * 2) & ">"
+      Return domainName.ToString & "\" & userName.ToString
     Catch ex As Exception
       Return ex.Message
     Finally
@@ -268,10 +267,7 @@ Partial Public MustInherit Class AdvProcess
   ''' handle.
   ''' </summary>
   Public Shared Function OpenProcessInfo(ByVal ProcessId As Integer) As IntPtr
-    Dim Process = IntPtr.Zero
-    Process = AdvProcessAPI.OpenProcess(ProcessAccess.QueryInformation Or ProcessAccess.VmRead, False, ProcessId)
-    If Process = IntPtr.Zero Then Return False
-    Return Process
+    Return AdvProcessAPI.OpenProcess(ProcessAccess.QueryInformation Or ProcessAccess.VmRead, False, ProcessId)
   End Function
 
 
@@ -280,20 +276,19 @@ Partial Public MustInherit Class AdvProcess
   ''' the filled structure.
   ''' </summary>
   Public Shared Function GetProcessBasicInformation(ByVal Process As IntPtr, ByRef Pbi As Object) As Boolean
-    Dim PebPointer As IntPtr = Nothing
-    Dim ss As Integer
-    ss = 0
+    Dim PbiPointer As IntPtr
+    Dim status As Integer
     If Process = IntPtr.Zero Then Return False
-    PebPointer = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(ProcessBasicInformation)))
+    PbiPointer = Marshal.AllocHGlobal(ProcessBasicInformation.Size)
     ' Class 0 returns the basic block that holds the PEB address.
-    ss = AdvProcessAPI.NtQueryInformationProcess(Process, ProcessInformationClass.ProcessBasicInformation, PebPointer, ProcessBasicInformation.Size, RefLen)
+    status = AdvProcessAPI.NtQueryInformationProcess(Process, ProcessInformationClass.ProcessBasicInformation, PbiPointer, ProcessBasicInformation.Size, RefLen)
     Dim lgi As New LargeInteger
-    If ss <> 0 Then
-      lgi.QuadPart = ss
-      Return EndFunctionWithError("GetProcessBasicInformation.NtQueryInformationProcess", PebPointer, lgi.HighPart)
+    If status <> 0 Then
+      lgi.QuadPart = status
+      Return EndFunctionWithError("GetProcessBasicInformation.NtQueryInformationProcess", PbiPointer, lgi.HighPart)
     End If
-    Pbi = Marshal.PtrToStructure(PebPointer, GetType(ProcessBasicInformation))
-    Call Marshal.FreeHGlobal(PebPointer)
+    Pbi = Marshal.PtrToStructure(PbiPointer, GetType(ProcessBasicInformation))
+    Call Marshal.FreeHGlobal(PbiPointer)
     Return True
   End Function
 
@@ -310,7 +305,7 @@ Partial Public MustInherit Class AdvProcess
       Call Marshal.FreeHGlobal(PebPointer)
       Return False
     End If
-    PebPointer = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(PEB)))
+    PebPointer = Marshal.AllocHGlobal(PEB.Size)
     If AdvProcessAPI.ReadProcessMemory(Process, Pbi.PebBaseAddress, PebPointer, Peb.Size, RefLen) = 0 Then Return EndFunctionWithError("GetProcessPeb()!ReadProcessMemory", PebPointer, Err.LastDllError)
     Peb = Marshal.PtrToStructure(PebPointer, GetType(PEB))
     Call Marshal.FreeHGlobal(PebPointer)
@@ -329,7 +324,7 @@ Partial Public MustInherit Class AdvProcess
       Call AdvProcessAPI.CloseHandle(Process)
       Return False
     End If
-    PebPointer = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(PEB)))
+    PebPointer = Marshal.AllocHGlobal(PEB.Size)
     If AdvProcessAPI.ReadProcessMemory(Process, Pbi.PebBaseAddress, PebPointer, Peb.Size, RefLen) = 0 Then AdvProcessAPI.CloseHandle(Process) : Return EndFunctionWithError("GetProcessPeb()!ReadProcessMemory", PebPointer, Err.LastDllError)
     Peb = Marshal.PtrToStructure(PebPointer, GetType(PEB))
     Call AdvProcessAPI.CloseHandle(Process)
@@ -381,7 +376,6 @@ Partial Public MustInherit Class AdvProcess
   ''' </summary>
   Public Shared Function ReadProcessUnicodeString(ByVal Process As IntPtr, ByVal Us As UnicodeString, ByRef Buffer As String) As Boolean
     Dim NativeBuffer As IntPtr
-    Dim AsciiBuffer As String
     If Process = IntPtr.Zero Then
       Buffer = "<Access Denied to Specified Process>"
       Return False
@@ -394,9 +388,8 @@ Partial Public MustInherit Class AdvProcess
       Return False
     End If
     ' Conversion stops at the first null character. The Length field is not used.
-    AsciiBuffer = Marshal.PtrToStringUni(NativeBuffer)
+    Buffer = Marshal.PtrToStringUni(NativeBuffer)
     Call Marshal.FreeHGlobal(NativeBuffer)
-    Buffer = AsciiBuffer
     Return True
   End Function
 
@@ -405,13 +398,13 @@ Partial Public MustInherit Class AdvProcess
   ''' </summary>
   Public Shared Function GetProcessLdrData(ByVal Process As IntPtr, ByRef LdrData As Object) As Boolean
     Dim PebLdrDataPointer As IntPtr
-    Dim PebL As New PEB
+    Dim Peb As New PEB
 
     If Process = IntPtr.Zero Then Return False
-    If GetProcessPeb(Process, PebL) = False Then Return False
+    If GetProcessPeb(Process, Peb) = False Then Return False
 
     PebLdrDataPointer = Marshal.AllocHGlobal(PebLdrData.Size)
-    If AdvProcessAPI.ReadProcessMemory(Process, PebL.Ldr, PebLdrDataPointer, PebLdrData.Size, RefLen) = 0 Then Return EndFunctionWithError("GetProcessLdrData()!ReadProcessMemory", PebLdrDataPointer, Err.LastDllError)
+    If AdvProcessAPI.ReadProcessMemory(Process, Peb.Ldr, PebLdrDataPointer, PebLdrData.Size, RefLen) = 0 Then Return EndFunctionWithError("GetProcessLdrData()!ReadProcessMemory", PebLdrDataPointer, Err.LastDllError)
     LdrData = Marshal.PtrToStructure(PebLdrDataPointer, GetType(PebLdrData))
     Call Marshal.FreeHGlobal(PebLdrDataPointer)
     Return True
@@ -423,12 +416,12 @@ Partial Public MustInherit Class AdvProcess
   ''' also the address of its entry.
   ''' </summary>
   Public Shared Function GetProcessLdrDataTable(ByVal Process As IntPtr, ByVal LdmAddress As IntPtr, ByRef Ldm As Object) As Boolean
-    Dim Dp As IntPtr
+    Dim LdmPointer As IntPtr
     If Process = IntPtr.Zero Then Return False
-    Dp = Marshal.AllocHGlobal(LdrModule.Size)
-    If AdvProcessAPI.ReadProcessMemory(Process, LdmAddress, Dp, LdrModule.Size, RefLen) = 0 Then Return EndFunctionWithError("GetProcessLdrDataTable()!ReadProcessMemory", Dp, Err.LastDllError)
-    Ldm = Marshal.PtrToStructure(Dp, GetType(LdrModule))
-    Call Marshal.FreeHGlobal(Dp)
+    LdmPointer = Marshal.AllocHGlobal(LdrModule.Size)
+    If AdvProcessAPI.ReadProcessMemory(Process, LdmAddress, LdmPointer, LdrModule.Size, RefLen) = 0 Then Return EndFunctionWithError("GetProcessLdrDataTable()!ReadProcessMemory", LdmPointer, Err.LastDllError)
+    Ldm = Marshal.PtrToStructure(LdmPointer, GetType(LdrModule))
+    Call Marshal.FreeHGlobal(LdmPointer)
     Return True
   End Function
 
@@ -440,14 +433,14 @@ Partial Public MustInherit Class AdvProcess
   Public Shared Function GetProcessPe32(ByVal ProcessId As UInt32, ByRef Pe32 As ProcessEntry32) As Boolean
     Dim hSnapshot As IntPtr = AdvProcessAPI.CreateToolhelp32Snapshot(SnapshotFlags.Process, 0)
     If hSnapshot = 0 Then Return False
-    Dim pe32Test As New ProcessEntry32 With {.dwSize = ProcessEntry32.Size}
-    If AdvProcessAPI.Process32First(hSnapshot, pe32Test) = 0 Then AdvProcessAPI.CloseHandle(hSnapshot) : Return False
+    Dim entry As New ProcessEntry32 With {.dwSize = ProcessEntry32.Size}
+    If AdvProcessAPI.Process32First(hSnapshot, entry) = 0 Then AdvProcessAPI.CloseHandle(hSnapshot) : Return False
     Do
-      If pe32Test.th32ProcessID <> ProcessId Then Continue Do
+      If entry.th32ProcessID <> ProcessId Then Continue Do
       AdvProcessAPI.CloseHandle(hSnapshot)
-      Pe32 = pe32Test
+      Pe32 = entry
       Return True
-    Loop While AdvProcessAPI.Process32Next(hSnapshot, pe32Test) <> 0
+    Loop While AdvProcessAPI.Process32Next(hSnapshot, entry) <> 0
     AdvProcessAPI.CloseHandle(hSnapshot)
     Return False
   End Function
@@ -471,8 +464,7 @@ Partial Public MustInherit Class AdvProcess
   ''' Attaches as debugger to halt the process. Fails if another debugger is already attached.
   ''' </summary>
   Public Shared Function Suspend(ByVal ProcessId As UInt32) As Boolean
-    Dim b As Integer = AdvProcessAPI.DebugActiveProcess(ProcessId)
-    If b <> 0 Then Return True
+    If AdvProcessAPI.DebugActiveProcess(ProcessId) <> 0 Then Return True
     Return False
   End Function
 
@@ -480,8 +472,7 @@ Partial Public MustInherit Class AdvProcess
   ''' Detaches the debugger attached by Suspend, which lets the process run again.
   ''' </summary>
   Public Shared Function [Resume](ByVal ProcessId As UInt32) As Boolean
-    Dim b As Integer = AdvProcessAPI.DebugActiveProcessStop(ProcessId)
-    If b <> 0 Then Return True
+    If AdvProcessAPI.DebugActiveProcessStop(ProcessId) <> 0 Then Return True
     Return False
   End Function
 
@@ -489,26 +480,26 @@ Partial Public MustInherit Class AdvProcess
   ''' System-wide process count. Returns 0 when the query fails.
   ''' </summary>
   Public Shared Function GetProcessCount() As UInt32
-    Dim g_pi As New PerformanceInformation
-    g_pi.cb = Marshal.SizeOf(GetType(PerformanceInformation))
-    If AdvProcessAPI.GetPerformanceInfo(g_pi, g_pi.cb) = 0 Then Return 0
-    Return g_pi.ProcessCount
+    Dim perfInfo As New PerformanceInformation
+    perfInfo.cb = perfInfo.Size
+    If AdvProcessAPI.GetPerformanceInfo(perfInfo, perfInfo.cb) = 0 Then Return 0
+    Return perfInfo.ProcessCount
   End Function
 
   ''' <summary>
   ''' Returns Nothing if CreateProcess fails. StartOption.StartupInfo is passed through unchanged.
   ''' </summary>
   Public Shared Function Start(ByVal StartOption As ProcessStartOption) As AdvProcessInfo
-    Dim hResult As Integer
+    Dim created As Integer
     Dim pi As New ProcessInformation
-    Dim ps As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(ProcessInformation)))
-    hResult = AdvProcessAPI.CreateProcess(StartOption.ApplicationPath, StartOption.CommandLine, IntPtr.Zero, IntPtr.Zero, False, StartOption.Flags, IntPtr.Zero, StartOption.Directory, StartOption.StartupInfo, ps)
-    If hResult = 0 Then
-      Call Marshal.FreeHGlobal(ps)
+    Dim piPointer As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(ProcessInformation)))
+    created = AdvProcessAPI.CreateProcess(StartOption.ApplicationPath, StartOption.CommandLine, IntPtr.Zero, IntPtr.Zero, False, StartOption.Flags, IntPtr.Zero, StartOption.Directory, StartOption.StartupInfo, piPointer)
+    If created = 0 Then
+      Call Marshal.FreeHGlobal(piPointer)
       Return Nothing
     End If
-    pi = Marshal.PtrToStructure(ps, GetType(ProcessInformation))
-    Marshal.FreeHGlobal(ps)
+    pi = Marshal.PtrToStructure(piPointer, GetType(ProcessInformation))
+    Marshal.FreeHGlobal(piPointer)
     AdvProcessAPI.CloseHandle(pi.Thread)
     AdvProcessAPI.CloseHandle(pi.Process)
     Return New AdvProcessInfo(pi.Id)
@@ -661,8 +652,7 @@ Partial Public MustInherit Class AdvProcess
         If AdvProcessAPI.IsWow64Process(hHandle, IsWow64) = 0 Then AdvProcessAPI.CloseHandle(hHandle) : Return ArchitectureInfo.Unknown
         AdvProcessAPI.CloseHandle(hHandle)
         If Not IsWow64 Then Return GetSystemArchitecture()
-        ' CShort(True) = -1, negated to 1, which is ArchitectureInfo.x86.
-        Return CType(-CShort(IsWow64), ArchitectureInfo)
+        Return ArchitectureInfo.x86
       End Get
     End Property
 
@@ -680,24 +670,24 @@ Partial Public MustInherit Class AdvProcess
       Get
         If (UnicodeStringInfo Is Nothing) Then Return Nothing
         If FileIO.FileSystem.FileExists(UnicodeStringInfo.ImagePath) = False Then Return Nothing
-        Dim shfi As SHFileInfo, shfiSize As Integer = 0
-        Dim val As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(SHFileInfo)))
-        shfiSize = AdvProcessAPI.SHGetFileInfo(UnicodeStringInfo.ImagePath, 0, val, Marshal.SizeOf(GetType(SHFileInfo)), &H101)
-        If shfiSize = 0 Then
-          Call Marshal.FreeHGlobal(val)
+        Dim shfi As SHFileInfo, found As Integer = 0
+        Dim shfiPointer As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(SHFileInfo)))
+        found = AdvProcessAPI.SHGetFileInfo(UnicodeStringInfo.ImagePath, 0, shfiPointer, Marshal.SizeOf(GetType(SHFileInfo)), &H101)
+        If found = 0 Then
+          Call Marshal.FreeHGlobal(shfiPointer)
           Return Nothing
         End If
-        shfi = Marshal.PtrToStructure(val, GetType(SHFileInfo))
+        shfi = Marshal.PtrToStructure(shfiPointer, GetType(SHFileInfo))
         Dim bit As New Bitmap(Width, Height)
         Dim gr As Graphics = Graphics.FromImage(bit)
         ' Width 32 and Height 24 give left 8 and top 4. A size below 16 gives a negative offset,
         ' so the icon is clipped.
         Dim left As Integer = CType((Width - 16) / 2, Integer)
         Dim top As Integer = CType((Height - 16) / 2, Integer)
-        gr.DrawIcon(Icon.FromHandle((shfi.hIcon)), New Rectangle(left, top, 16, 16))
+        gr.DrawIcon(Icon.FromHandle(shfi.hIcon), New Rectangle(left, top, 16, 16))
         gr.Dispose()
         AdvProcessAPI.DestroyIcon(shfi.hIcon)
-        Call Marshal.FreeHGlobal(val)
+        Call Marshal.FreeHGlobal(shfiPointer)
         Return bit
       End Get
     End Property
@@ -745,14 +735,12 @@ Partial Public MustInherit Class AdvProcess
     End Function
 
     Public Function Suspend() As Boolean
-      Dim b As Integer = AdvProcessAPI.DebugActiveProcess(g_Id)
-      If b <> 0 Then Return True
+      If AdvProcessAPI.DebugActiveProcess(g_Id) <> 0 Then Return True
       Return False
     End Function
 
     Public Function [Resume]() As Boolean
-      Dim b As Integer = AdvProcessAPI.DebugActiveProcessStop(g_Id)
-      If b <> 0 Then Return True
+      If AdvProcessAPI.DebugActiveProcessStop(g_Id) <> 0 Then Return True
       Return False
     End Function
 
@@ -783,10 +771,10 @@ Partial Public MustInherit Class AdvProcess
       ''' </summary>
       Public Shared Function GetAffinityInfo(ByVal ProcessId As UInt32) As ProcessAffinityInfo
         Dim hProcess As IntPtr = OpenProcessInfo(ProcessId)
-        Dim am, sm As IntPtr
-        If AdvProcessAPI.GetProcessAffinityMask(hProcess, am, sm) = 0 Then AdvProcessAPI.CloseHandle(hProcess) : Return Nothing
+        Dim processMask, systemMask As IntPtr
+        If AdvProcessAPI.GetProcessAffinityMask(hProcess, processMask, systemMask) = 0 Then AdvProcessAPI.CloseHandle(hProcess) : Return Nothing
         AdvProcessAPI.CloseHandle(hProcess)
-        Return New ProcessAffinityInfo(am.ToInt64)
+        Return New ProcessAffinityInfo(processMask.ToInt64)
       End Function
       Private Sub New(ByVal AffinityMask As Long)
         g_AffinityMask = AffinityMask
