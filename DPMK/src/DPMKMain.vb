@@ -30,7 +30,7 @@ Public Class DPMKMain
         ' lost.
         ListView.Items.Clear()
 
-        Dim nm As ListViewItem
+        Dim item As ListViewItem
         Dim info As AdvProcess.AdvProcess.AdvProcessInfo
         Dim description As String
 
@@ -38,23 +38,23 @@ Public Class DPMKMain
         For Each info In AdvProcess.AdvProcess.GetProcesses()
             ' A process that ended after the snapshot comes back with no details and is left out.
             If info.Name Is Nothing Then Continue For
-            nm = ListView.Items.Add(info.Name)
+            item = ListView.Items.Add(info.Name)
             ' description is reused as scratch text. The description column falls back to the
             ' image name, and the path and command-line columns fall back to "N/A".
             description = info.Name
-            nm.SubItems.Add(info.Id)
-            nm.SubItems.Add(info.Platform.ToString())
+            item.SubItems.Add(info.Id)
+            item.SubItems.Add(info.Platform.ToString())
             ' The value is divided by 1024 and shown with no decimals and group separators;
             ' 5242880 gives "5,120 KB".
-            nm.SubItems.Add(FormatNumber(info.MemoryInfo.PrivateUsage / 1024, 0) & " KB")
+            item.SubItems.Add(FormatNumber(info.MemoryInfo.PrivateUsage / 1024, 0) & " KB")
             If Not info.FileInfo Is Nothing AndAlso Not info.FileInfo.FileDescription Is Nothing Then description = info.FileInfo.FileDescription
-            nm.SubItems.Add(description)
+            item.SubItems.Add(description)
             description = "N/A"
             If Not info.UnicodeStringInfo Is Nothing AndAlso Not info.UnicodeStringInfo.ImagePath Is Nothing Then description = info.UnicodeStringInfo.ImagePath
-            nm.SubItems.Add(description)
+            item.SubItems.Add(description)
             description = "N/A"
             If Not info.UnicodeStringInfo Is Nothing AndAlso Not info.UnicodeStringInfo.CommandLine Is Nothing Then description = info.UnicodeStringInfo.CommandLine
-            nm.SubItems.Add(description)
+            item.SubItems.Add(description)
         Next
 
         ListView.ResumeLayout()
